@@ -1,0 +1,9 @@
+using System;
+
+namespace MPos.ConnectionLayer
+{
+	[AttributeUsage(AttributeTargets.Method)]
+	public class ReversalCompletedAttribute : Attribute
+	{
+	}
+}

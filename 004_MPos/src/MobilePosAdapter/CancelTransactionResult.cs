@@ -1,0 +1,10 @@
+namespace MobilePosAdapter
+{
+    /// <summary>
+    /// Empty placeholder with no members.
+    /// </summary>
+    class CancelTransactionResult
+    {
+        
+    }
+}

@@ -1,0 +1,83 @@
+using System;
+using MPos.ConnectionLayer;
+using System.Runtime.InteropServices;
+
+namespace MPosServer.Gateway
+{
+    /// <summary>
+    /// Reads the last transaction result and returns its acquirer list when it belongs to a
+    /// parameter download.
+    /// </summary>
+    public class GetDllResultCommand : GetTransactionResultCommand
+    {
+        [Serializable]
+        public struct DllResultStruct
+        {
+            public TransactionResultStruct transactionResultBase;
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 999)]
+            public String acquirerList;
+        }
+
+        private DllResultStruct dllResultStruct;
+
+        public override bool run(ref Command.CommandStruct commandBase, byte[] command)
+        {
+            if (!base.run(ref commandBase, command))
+            {
+                return false;
+            }
+
+            if(transactionResult.getOperationType() != OperationType.INFO_DLL)
+            {
+                return false;
+            }
+
+            return true;
+        }
+
+        /// <summary>
+        /// Turns each pair of hex digits into one character; an odd trailing digit is dropped and
+        /// an empty input gives an empty string.
+        /// </summary>
+        public static string HexToString(string HexString)
+        {
+            string resuilt = "";
+            for (int i = 0; i < HexString.Length / 2; i++)
+            {
+                int n = Convert.ToInt32(HexString.Substring(i * 2, 2), 16);
+                resuilt += Char.ConvertFromUtf32(n);
+            }
+            return resuilt;
+        }
+
+        public override byte[] getResponse()
+        {
+            base.getResponse();
+
+            dllResultStruct.transactionResultBase = transactionResultStruct;
+
+            DllResult dllResult = (DllResult)transactionResult;
+
+            // The acquirer text is split on the hex text of separators; with
+            // StringSplitOptions.None empty pieces are kept, so field positions stay aligned.
+            String[] split =  { "3B","0A"};
+            String[] acquirerList = dllResult.getAcquirer().Split(split, StringSplitOptions.None);
+            dllResultStruct.acquirerList = "";
+            for (int i = 0; i < acquirerList.Length; i++)
+            {
+                // In every group of three pieces the middle one is copied as it is, the others are
+                // decoded from hex.
+                if (i % 3 == 1)
+                {
+                    dllResultStruct.acquirerList += acquirerList[i] + ";";
+                }
+                else
+                {
+                    String x = HexToString(acquirerList[i]);
+                    dllResultStruct.acquirerList += x + ";";
+                }
+            }
+            return getBytes(dllResultStruct);
+        }
+    }
+}

@@ -1,0 +1,39 @@
+using System;
+using System.Runtime.InteropServices;
+using MPos.ConnectionLayer;
+using MPosServer.Logging;
+namespace MPosServer.Gateway
+{ 
+    public class GetPosWifiOpReqResultCommand : PosWifiOpCommand
+    {
+
+        [Serializable]
+        public struct GetPosWifiOpReqResultCommandResponse
+        {
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 2049)]
+            public string essid;
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 2049)]
+            public string rssi;
+        }
+
+        private MobilePosAdapter.PosWifiOpReqResult posWifiOpReqResult;
+
+        public override byte[] getResponse() 
+        {            
+            GetPosWifiOpReqResultCommandResponse response;
+            response.essid = posWifiOpReqResult.getPosWifiAPcurr().getEssid();
+            response.rssi = posWifiOpReqResult.getPosWifiAPcurr().getRssi();
+
+            return getBytes(response);
+        }
+
+        public override bool run(ref Command.CommandStruct commandBase, byte[] command)
+        {
+            if (commandBase.type != (int)Command.CommandTable.GET_POS_WIFI_REQ_RESULT )
+                return false;
+
+            posWifiOpReqResult = MobilePosAdapter.getInstance().getPosWifiOpReqResult();
+            return true;
+        }
+    }
+}

@@ -1,0 +1,64 @@
+using System;
+using System.Runtime.InteropServices;
+using MPos.ConnectionLayer;
+using MPosServer.Logging;
+namespace MPosServer.Gateway
+{
+    public class SendFileRequestToPosCommand : Command
+    {
+
+        [Serializable]
+        public struct FileSendRequestPacketStruct
+        {
+            public Byte[] data;
+            public Int32 offset;
+            public bool isLast;
+        }
+
+        [Serializable]
+        public struct SendFileRequestToPosStruct
+        {
+            public Command.CommandStruct commandBase;
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 9024)]
+            public string fileName;
+            public FileType fileType;
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 61)]
+            public string fileOwner;
+        }
+
+        [Serializable]
+        public struct SendFileRequestToPosResponse
+        {
+            public Command.ResponseStruct response;
+            public Int32 result;
+        }
+
+        public override bool run(ref Command.CommandStruct commandBase, byte[] command)
+        {
+            if (commandBase.type != (byte)Command.CommandTable.SEND_FILE_TO_POS)
+                return false;
+
+            if (command == null || command.Length < Marshal.SizeOf(typeof(SendFileRequestToPosStruct)))
+                return false;
+
+            GCHandle handle = GCHandle.Alloc(command, GCHandleType.Pinned);
+
+            SendFileRequestToPosStruct cs = (SendFileRequestToPosStruct)Marshal.PtrToStructure(
+                                            handle.AddrOfPinnedObject(), typeof(SendFileRequestToPosStruct));
+            handle.Free();
+            cs.fileType = FileType.SERVICE_FILE;
+            FileSendRequest fsr = new FileSendRequest(cs.fileName, cs.fileType, "fileOwner" );
+
+            MobilePosAdapter.getInstance().sendFileToTerminal(fsr);
+            return true;
+        }
+
+        public override byte[] getResponse()
+        {
+            SendFileRequestToPosResponse response = new SendFileRequestToPosResponse();
+            response.response.type = (byte)CommandTable.UNKNOW;
+            response.result = (Int32)1;
+            return getBytes(response);
+        }
+    }
+}
