@@ -766,7 +766,7 @@ namespace MPos.ConnectionLayer
                 connectionKeeperRunning = true;
                 // The stub device type gets PosStubPlugin; every other device type gets
                 // MessageDispatcher.
-                if (currentDeviceIdentifier.getDeviceType() == DeviceType.DEVICE_TYPE_STUBPOS)
+                if (currentDeviceIdentifier.getDeviceType() == DeviceType.DEVICE_TYPE_STUB)
                 {
                     posPlugin = new PosStubPlugin();
                 }

@@ -205,7 +205,7 @@ namespace MPos.ConnectionLayer
 		{
 			// A "no error" code is reported as SERVICE_NOT_FOUND, because this is queried only
 			// after a failed connect and must not report success.
-			if(bluetooth.getConnectionErrorCode() == ConnectionErrorCode.CONNECTION_ERROR_NO_ERROR) {
+			if(bluetooth.getConnectionErrorCode() == ConnectionErrorCode.CONNECTION_ERROR_SERVICE_NONE) {
 				return ConnectionErrorCode.CONNECTION_ERROR_SERVICE_NOT_FOUND;
 			} else {
 				return bluetooth.getConnectionErrorCode();

@@ -605,13 +605,13 @@ namespace MPos.ConnectionLayer
             if (dataAcquisitionResult.GetActionValue() == 1)
             {
                 logger.info("data: " + dataAcquisitionResult.GetData());
-                logger.info("result: " + dataAcquisitionResult.GetResult().GetValue());
+                logger.info("result: " + DataAcquisitionResultCodeExtension.GetValue(dataAcquisitionResult.GetResult()));
             }
             else if (dataAcquisitionResult.GetActionValue() == 2)
             {
                 logger.info("data: " + dataAcquisitionResult.GetData());
                 logger.info("dataFormat: " + dataAcquisitionResult.GetDataAcquisitionFormatCode());
-                logger.info("result: " + dataAcquisitionResult.GetResult().GetValue());
+                logger.info("result: " + DataAcquisitionResultCodeExtension.GetValue(dataAcquisitionResult.GetResult()));
             }
             setDataAcquisitionResult(dataAcquisitionResult);
             setEvent(MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_DATAACQUISTIONCOMPLETED);

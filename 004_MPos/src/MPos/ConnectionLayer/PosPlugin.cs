@@ -1,6 +1,5 @@
 using MobilePosAdapter;
 using MPos.ConnectionLayer.Common;
-using MPos.PosLogic;
 using System.Collections.Generic;
 
 namespace MPos.ConnectionLayer

@@ -1,7 +1,4 @@
 using MobilePosAdapter;
-using MobilePosAdapter.ConnectionLayer;
-using MobilePosAdapter.MPos.ConnectionLayer.Communication.Wifi;
-using MobilePosAdapter.MPos.ConnectionLayer.Exception;
 using MPos.ConnectionLayer.Common;
 using System;
 using System.Collections.Generic;
@@ -36,7 +33,7 @@ namespace MPos.ConnectionLayer
 
         private DataAcquisitionResult dataAcquisitionResult = null;
         private CardInteractionResultExt cardInteractionResult = null;
-        private SendFileToTerminalResult sendFileToTerminalResult = null;
+        private SendFileToTerminalResult? sendFileToTerminalResult = null;
         private PosWifiOpReqResult posWifiOpReqResult = null;
         private Handler mainThreadHandler;
         private StreamServer streamServer = null;

@@ -146,7 +146,7 @@ namespace MPos.ConnectionLayer.Plugin
             return dllResult;
         }
 
-        public MobilePosAdapter.PosWifiOpReqResult posWifiOpReq(int opOptions, MobilePosAdapter.PosWifiAPconn posWifiAPconn) 
+        public global::MobilePosAdapter.PosWifiOpReqResult posWifiOpReq(int opOptions, global::MobilePosAdapter.PosWifiAPconn posWifiAPconn) 
         {
             return null;
         }
