@@ -1,6 +1,4 @@
 using MPosServer.Gateway;
-using MPosServer.LogProcess;
-using MPosServer.SocketProcess;
 using System.Net.Sockets;
 
 namespace MobilePosAdapterServer

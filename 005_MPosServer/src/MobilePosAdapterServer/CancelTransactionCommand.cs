@@ -28,7 +28,7 @@ namespace MobilePosAdapterServer
             {
                 return false;
             }
-            MobilePosAdapter.getInstance().cancelTransaction();
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().cancelTransaction();
             return true;
         }
 

@@ -37,12 +37,12 @@ namespace MobilePosAdapterServer
             PreAutorizationCommandStruct preAuthzInputBuffer = (PreAutorizationCommandStruct)Marshal.PtrToStructure(gchCommand.AddrOfPinnedObject(), typeof(PreAutorizationCommandStruct));
             gchCommand.Free();
 
-            MobilePosAdapter.getInstance().preAuthorization(
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().preAuthorization(
                  preAuthzInputBuffer.terminalId,
                  preAuthzInputBuffer.amount,
                  preAuthzInputBuffer.transactionId,
                  preAuthzInputBuffer.optype,
-                 "", //posId
+                 preAuthzInputBuffer.preAuthorizationCode,
                  preAuthzInputBuffer.addDataField47,
                  preAuthzInputBuffer.addDataField48
                  );
@@ -63,8 +63,7 @@ namespace MobilePosAdapterServer
             public int optype;
 
             /// <summary>
-            /// preAuthorizationCode is read from the request but never passed on. It still occupies
-            /// 11 bytes of the layout, so the fields after it depend on it being there.
+            /// Occupies 11 bytes of the layout, so the fields after it depend on it being there.
             /// </summary>
             [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 11)]
             public String preAuthorizationCode;

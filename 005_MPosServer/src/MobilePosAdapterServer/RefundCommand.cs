@@ -41,7 +41,7 @@ namespace MobilePosAdapterServer
 
             // Only the terminal, amount and id are sent. There is no filter or additional-data
             // field for refunds.
-            MobilePosAdapter.getInstance().refund(
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().refund(
                  refundInputBuffer.terminalId,
                  refundInputBuffer.amount,
                  refundInputBuffer.transactionId);

@@ -39,7 +39,7 @@ namespace MobilePosAdapterServer
             gchCommand.Free();
             
             // optype is passed through unchecked, so its values are defined by the adapter.
-            MobilePosAdapter.getInstance().totalsSession(
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().totalsSession(
                  totalsInputBuffer.terminalId,
                  totalsInputBuffer.optype
                  );

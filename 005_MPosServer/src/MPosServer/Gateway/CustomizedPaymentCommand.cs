@@ -32,7 +32,7 @@ namespace MPosServer.Gateway
         /// </summary>
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)CommandType.START_CUSTOMIZED_PAYMENT)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_CUSTOMIZEDPAYMENT)
             {
                 return false;
             }
@@ -59,7 +59,7 @@ namespace MPosServer.Gateway
         {
             PaymentResponseStruct posPaymentResponse = new PaymentResponseStruct();
 
-            posPaymentResponse.response.type = (int)CommandType.NO_INTERNT_COMMAND;
+            posPaymentResponse.response.type = 0;
             posPaymentResponse.result = 1;
 
             return getBytes(posPaymentResponse);

@@ -38,7 +38,7 @@ namespace MPosServer.Gateway
             dataAcquisitionRequest.customerCancel = (paymentInputBuffer.customerCancel == 1);
             dataAcquisitionRequest.showOnDisplay = (paymentInputBuffer.showOnDisplay == 1);
 
-            MobilePosAdapter.getInstance().dataAcquisition(dataAcquisitionRequest);
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().dataAcquisition(dataAcquisitionRequest);
 
             return true;
         }

@@ -18,7 +18,7 @@ namespace MPosServer.Gateway
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
 
-            if (commandBase.type != (int)CommandType.DISCONNECT)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_DISCONNECT)
             {
                 return false;
             }
@@ -35,7 +35,7 @@ namespace MPosServer.Gateway
         {
             DiscconnectResponse posDiscconnectResponse = new DiscconnectResponse();
 
-            posDiscconnectResponse.response.type = (int)CommandType.NO_INTERNT_COMMAND;
+            posDiscconnectResponse.response.type = 0;
             posDiscconnectResponse.result = 1;
 
             return getBytes(posDiscconnectResponse);

@@ -65,7 +65,7 @@ namespace MPosServer.Gateway
         /// </summary>
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {  
-            if (commandBase.type != (int)CommandType.DLL)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_DLL)
             {
                 return false;
             }
@@ -108,7 +108,7 @@ namespace MPosServer.Gateway
         {
             DllCommandResponse cardInteractionResponse = new DllCommandResponse();
 
-            cardInteractionResponse.response.type = (int)CommandType.NO_INTERNT_COMMAND;
+            cardInteractionResponse.response.type = 0;
             cardInteractionResponse.result = 1;
 
             return getBytes(cardInteractionResponse);

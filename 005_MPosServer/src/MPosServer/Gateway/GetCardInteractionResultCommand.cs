@@ -36,9 +36,9 @@ namespace MPosServer.Gateway
             public int track3Lenght;
             [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 2049)]
             public String track3Data;
-            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 1)]
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 3)]
             public String iccCardType;
-            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 1)]
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 3)]
             public String clessCardType;
             public int atrLength;
             [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 2049)]
@@ -49,12 +49,15 @@ namespace MPosServer.Gateway
             public String cancelledCommand;
         }
         /// <summary>
-        /// Relies on run having stored a result first; called before a successful run, the field is
-        /// still null and the first getter throws.
+        /// Before any card interaction the reply is all zeros.
         /// </summary>
         public override byte[] getResponse()
         {
             GetCardInterctionResultCommandResponse cardInteractionResultCommand = new GetCardInterctionResultCommandResponse();
+            if (cardInteractionResultExt == null)
+            {
+                return getBytes(cardInteractionResultCommand);
+            }
             cardInteractionResultCommand.cardInteractionCommand = cardInteractionResultExt.GetCardInteractionCommand();
             cardInteractionResultCommand.resultCode = cardInteractionResultExt.GetResultCode();
             cardInteractionResultCommand.cardPresent = cardInteractionResultExt.IsCardPresent();
@@ -78,7 +81,7 @@ namespace MPosServer.Gateway
         /// </summary>
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if(commandBase.type != (int)CommandType.GET_CARD_INTERACTION_RESULT)
+            if(commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_CARD_INTERACTION_RESULT)
             {
                 return false;
             }

@@ -33,7 +33,7 @@ namespace MPosServer.Gateway
                 return false;
             }
             
-            if (transactionResult.getOperationType() != OperationType.CLOSE_SESSION)
+            if (transactionResult == null || transactionResult.getOperationType() != OperationType.OPERATION_TYPE_CLOSESESSION)
             {
                 return false;
             }

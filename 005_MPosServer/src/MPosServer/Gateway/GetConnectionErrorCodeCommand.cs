@@ -20,7 +20,7 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)CommandType.GET_CONNECTION_ERROR_CODE)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETCONNECTIONERROR)
             {
                 return false;
             }
@@ -41,15 +41,13 @@ namespace MPosServer.Gateway
             return true;
         }
 
-        /// <summary>
-        /// Valid only after a successful run; otherwise result is null.
-        /// </summary>
         public override byte[] getResponse()
         {
             GetConnectionErrorCodeResponse posGetConnectionErrorCodeResponse = new GetConnectionErrorCodeResponse();
 
-            posGetConnectionErrorCodeResponse.response.type = (int)CommandType.NO_INTERNT_COMMAND;
-            posGetConnectionErrorCodeResponse.result = (int)result.getConnectionErrorCode();
+            posGetConnectionErrorCodeResponse.response.type = 0;
+            // 0 (no error) while no connection has failed.
+            posGetConnectionErrorCodeResponse.result = result == null ? 0 : (int)result.getConnectionErrorCode();
 
             return getBytes(posGetConnectionErrorCodeResponse);
         }

@@ -20,7 +20,7 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)CommandType.GET_CURRENT_POS)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETCURRENTPOS)
             {
                 return false;
             }
@@ -40,15 +40,13 @@ namespace MPosServer.Gateway
             return true;
         }
 
-        /// <summary>
-        /// currentPos is null until run succeeds, so this must follow a successful run.
-        /// </summary>
         public override byte[] getResponse()
         {
             GetCurrentPosResponse posGetCurrentPosResponse = new GetCurrentPosResponse();
             
-            posGetCurrentPosResponse.response.type = (int)CommandType.NO_INTERNT_COMMAND;
-            posGetCurrentPosResponse.currentPos = (int)currentPos.getDeviceType();
+            posGetCurrentPosResponse.response.type = 0;
+            // -1 while no terminal has been connected.
+            posGetCurrentPosResponse.currentPos = currentPos == null ? -1 : (int)currentPos.getDeviceType();
             
             return getBytes(posGetCurrentPosResponse);
         }

@@ -10,6 +10,8 @@ namespace MPosServer.Gateway
     /// </summary>
     public class GetDataAcquisitionResultCommand : DataAcquisitionCommand
     {
+        private Logger logger = new Logger("GetDataAcquisitionResultCommand");
+
         DataAcquisitionResult dataAcquisitionResult;
 
         [Serializable]
@@ -25,22 +27,28 @@ namespace MPosServer.Gateway
             public String data;
         }
         /// <summary>
-        /// Valid only after a successful run; otherwise dataAcquisitionResult is null.
+        /// Before any data acquisition the reply is all zeros.
         /// </summary>
         public override byte[] getResponse()
         {
             GetDataAcquisitionResultCommandResponse response = new GetDataAcquisitionResultCommandResponse();
+            if (dataAcquisitionResult == null)
+            {
+                return getBytes(response);
+            }
             response.result = dataAcquisitionResult.GetResult();
             response.actionValue = dataAcquisitionResult.GetActionValue();
             response.dataFormat = dataAcquisitionResult.GetDataAcquisitionFormatCode();
             response.data = dataAcquisitionResult.GetData();
+
+            logger.debug("GetDataAcquisitionResultCommand.getResponse(): " + response.dataFormat + ", " + response.data + ", " + response.result);
 
             return getBytes(response);
         }
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)CommandType.GET_DATA_ACQUISITION_RESULT)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_DATA_ACQUISITION_RESULT)
             {
                 return false;
             }

@@ -27,7 +27,7 @@ namespace MPosServer.Gateway
                 return false;
             }
 
-            if(transactionResult.getOperationType() != OperationType.INFO_DLL)
+            if (transactionResult == null || transactionResult.getOperationType() != OperationType.OPERATION_TYPE_DLL)
             {
                 return false;
             }

@@ -19,7 +19,7 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)CommandType.GET_EVENT)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETEVENT)
             {
                 return false;
             }
@@ -33,7 +33,7 @@ namespace MPosServer.Gateway
         {
             GetEventCommandResponse posGetEventCommandResponse = new GetEventCommandResponse();
 
-            posGetEventCommandResponse.response.type = (int)CommandType.NO_INTERNT_COMMAND;
+            posGetEventCommandResponse.response.type = 0;
             posGetEventCommandResponse.result = (int)result;
 
             return getBytes(posGetEventCommandResponse);

@@ -9,7 +9,7 @@ namespace MPosServer.Gateway
     {
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)CommandType.GET_LAST_TRANSACTION_RESULT)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETLASTTRANSACTIONRESULT)
             {
                 return false;
             }

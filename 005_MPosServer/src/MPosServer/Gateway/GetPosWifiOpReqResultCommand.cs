@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using MPos.ConnectionLayer;
-using MPosServer.Logging;
 namespace MPosServer.Gateway
 { 
     public class GetPosWifiOpReqResultCommand : PosWifiOpCommand
@@ -20,7 +19,11 @@ namespace MPosServer.Gateway
 
         public override byte[] getResponse() 
         {            
-            GetPosWifiOpReqResultCommandResponse response;
+            GetPosWifiOpReqResultCommandResponse response = new GetPosWifiOpReqResultCommandResponse();
+            if (posWifiOpReqResult == null || posWifiOpReqResult.getPosWifiAPcurr() == null)
+            {
+                return getBytes(response);
+            }
             response.essid = posWifiOpReqResult.getPosWifiAPcurr().getEssid();
             response.rssi = posWifiOpReqResult.getPosWifiAPcurr().getRssi();
 
@@ -29,10 +32,10 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)Command.CommandTable.GET_POS_WIFI_REQ_RESULT )
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_POSWIFIOPREQRESULT )
                 return false;
 
-            posWifiOpReqResult = MobilePosAdapter.getInstance().getPosWifiOpReqResult();
+            posWifiOpReqResult = MPos.ConnectionLayer.MobilePosAdapter.getInstance().getPosWifiOpReqResult();
             return true;
         }
     }

@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using MPos.ConnectionLayer;
-using MPosServer.Logging;
 
 namespace MPosServer.Gateway
 {  
@@ -28,18 +27,8 @@ namespace MPosServer.Gateway
         {
             if (!base.run(ref commandBase, command))
                 return false;
-            if (transactionResult.getOperationType() != OperationType.REBOOT)
+            if (transactionResult == null || transactionResult.getOperationType() != OperationType.OPERATION_TYPE_REBOOT)
                 return false;
-            if (command == null || command.Length < Marshal.SizeOf(typeof(RebootCommandStruct)))
-                return false;
-            GCHandle handle = GCHandle.Alloc(command, GCHandleType.Pinned);
-
-            RebootCommandStruct cs = (RebootCommandStruct)Marshal.PtrToStructure(
-                                        handle.AddrOfPinnedObject(), typeof(RebootCommandStruct));
-            handle.Free();
-            if (cs.actionBitmap.Length == 4)
-                MobilePosAdapter.getInstance().reboot(cs.actionBitmap);
-
             return true;
         }
 

@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using MPos.ConnectionLayer;
-using MPosServer.Logging;
 namespace MPosServer.Gateway
 {
     public class GetRefundResultCommand : GetTransactionResultCommand
@@ -96,7 +95,7 @@ namespace MPosServer.Gateway
         {
             if (!base.run(ref commandBase, command))
                 return false;
-            if (transactionResult.getOperationType() != OperationType.REFUND)
+            if (transactionResult == null || transactionResult.getOperationType() != OperationType.OPERATION_TYPE_REFUND)
                 return false;
             return true;
         }

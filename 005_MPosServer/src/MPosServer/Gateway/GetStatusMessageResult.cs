@@ -16,9 +16,9 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-           if (commandBase.type != (byte)Command.CommandTable.GET_ANSWER_TMS_PWP_CONF)
+           if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_STATUSMESSAGERESULT)
                 return false;
-            statusMessageResult = MobilePosAdapter.getInstance().getStatusMessageResult();
+            statusMessageResult = MPos.ConnectionLayer.MobilePosAdapter.getInstance().getStatusMessageResult();
             return true;
         }
 

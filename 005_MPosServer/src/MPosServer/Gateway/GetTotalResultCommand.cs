@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using MPos.ConnectionLayer;
-using MPosServer.Logging;
 
 namespace MPosServer.Gateway
 {    
@@ -46,7 +45,7 @@ namespace MPosServer.Gateway
         {
             if (!base.run(ref commandBase, command))
                 return false;
-            if (transactionResult.getOperationType() != OperationType.TOTAL)
+            if (transactionResult == null || transactionResult.getOperationType() != OperationType.OPERATION_TYPE_TOTALS)
                 return false;
             return true;
             
@@ -58,7 +57,7 @@ namespace MPosServer.Gateway
 
             totalResultStruct.transactionResultBase = transactionResultStruct;
             TotalsResult result = (TotalsResult)transactionResult;
-            totalResultStruct.GlobalTotal = result.getTotalsResult();
+            totalResultStruct.GlobalTotal = result.getGlobalTotalAcquirers();
             totalResultStruct.NumberOfAcquirer = result.AcquirerStructList.Count;
             totalResultStruct.TotalResultType = result.getOptype();
             totalResultStruct.Acquirer = new AcquirerStructLocal[20];

@@ -28,7 +28,7 @@ namespace MPosServer.Gateway
             {
                 return false;
             }
-            this.transactionResult = MobilePosAdapter.getInstance().getTransactionResult();
+            this.transactionResult = MPos.ConnectionLayer.MobilePosAdapter.getInstance().getTransactionResult();
             return true;
         }
 

@@ -21,7 +21,7 @@ namespace MPosServer.Gateway
             {
                 return false;
             }
-            this.result = MobilePosAdapter.getInstance().isStartedUp();
+            this.result = MPos.ConnectionLayer.MobilePosAdapter.getInstance().isStartedUp();
             return true;
         }
 

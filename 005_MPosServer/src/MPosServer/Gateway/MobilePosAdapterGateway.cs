@@ -21,7 +21,7 @@ namespace MPosServer.Gateway
 
         private Handler handler;
 
-        private Common.CLBuffer buffer = new Common.CLBuffer();
+        private MPos.ConnectionLayer.Common.CLBuffer buffer = new MPos.ConnectionLayer.Common.CLBuffer();
 
         /// <summary>
         /// Order matters: runCommand stops at the first command whose run returns true. Each run
@@ -78,11 +78,11 @@ namespace MPosServer.Gateway
                 new GetPreAuthResultCommand(),
                 new GetRefundResultCommand(),
                 new GetTotalResultCommand(),
+                new GetRebootResultCommand(),
                 new GetTransactionResultCommand(),
                 new GetStatusMessageResult(),
                 new GetCardInteractionResultAsciiCommand(),
                 new RebootCommand(),
-                new GetRebootResultCommand(),
                 new ReverseReactivePaymentCommand()
            };
 
@@ -102,7 +102,7 @@ namespace MPosServer.Gateway
         {
             // The terminal link is held by the adapter singleton, so it must be set before start
             // lets commands reach it.
-            MobilePosAdapter.getInstance().setPosStreamServer(streamServer);
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().setPosStreamServer(streamServer);
         }
 
         // When receiving data on wlan-connection
@@ -115,10 +115,16 @@ namespace MPosServer.Gateway
             // try to execute command when received command is complete
             buffer.appendDataBlock(bufferReceived);
             // Each received block is handled as one whole command. The buffer is cleared
-            // afterwards even when no handler matched, so partial data is never carried into the
-            // next block.
-            runCommand();
-            buffer.clear();
+            // afterwards even when no handler matched or a handler threw, so partial data is
+            // never carried into the next block.
+            try
+            {
+                runCommand();
+            }
+            finally
+            {
+                buffer.clear();
+            }
         }
 
         // When connection has dropped

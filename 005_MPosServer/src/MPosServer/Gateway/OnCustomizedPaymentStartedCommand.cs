@@ -27,7 +27,7 @@ namespace MPosServer.Gateway
         /// </summary>
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)CommandType.ON_CUSTOMIZED_PAYMENT_STARTED)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_ONCUSTOMIZEDPAYMENTSTARTED)
             {
                 return false;
             }
@@ -55,7 +55,7 @@ namespace MPosServer.Gateway
         {
             OnCustomizedPaymentStartedResponseStruct posCustomizedPaymentStartedResponse = new OnCustomizedPaymentStartedResponseStruct();
 
-            posCustomizedPaymentStartedResponse.response.type = (int)CommandType.NO_INTERNT_COMMAND;
+            posCustomizedPaymentStartedResponse.response.type = 0;
             posCustomizedPaymentStartedResponse.result = 1;
 
             return getBytes(posCustomizedPaymentStartedResponse);

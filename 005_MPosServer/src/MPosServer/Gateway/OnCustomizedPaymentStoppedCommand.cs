@@ -27,7 +27,7 @@ namespace MPosServer.Gateway
         /// </summary>
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)CommandType.ON_CUSTOMIZED_PAYMENT_STOPPED)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_ONCUSTOMIZEDPAYMENTSTOPPED)
             {
                 return false;
             }
@@ -55,7 +55,7 @@ namespace MPosServer.Gateway
         {
             OnCustomizedPaymentStoppedResponseStruct posCustomizedPaymentStoppedResponse = new OnCustomizedPaymentStoppedResponseStruct();
 
-            posCustomizedPaymentStoppedResponse.response.type = (int)CommandType.NO_INTERNT_COMMAND;
+            posCustomizedPaymentStoppedResponse.response.type = 0;
             posCustomizedPaymentStoppedResponse.result = 1;
 
             return getBytes(posCustomizedPaymentStoppedResponse);

@@ -36,7 +36,7 @@ namespace MPosServer.Gateway
                 // 4-character filter is dropped.
                 if (paymentInputBuffer.cahbackAmount > 0)
                 {
-                    MobilePosAdapter.getInstance().paymentWithCashback(
+                    MPos.ConnectionLayer.MobilePosAdapter.getInstance().paymentWithCashback(
                          paymentInputBuffer.terminalId,
                          paymentInputBuffer.amount,
                          paymentInputBuffer.cahbackAmount,
@@ -47,7 +47,7 @@ namespace MPosServer.Gateway
                 }
                 else
                 {
-                    MobilePosAdapter.getInstance().paymentWithFilter(
+                    MPos.ConnectionLayer.MobilePosAdapter.getInstance().paymentWithFilter(
                          paymentInputBuffer.terminalId,
                          paymentInputBuffer.amount,
                          paymentInputBuffer.transactionId,
@@ -58,7 +58,7 @@ namespace MPosServer.Gateway
             }
             else
             {
-                MobilePosAdapter.getInstance().payment(
+                MPos.ConnectionLayer.MobilePosAdapter.getInstance().payment(
                      paymentInputBuffer.terminalId,
                      paymentInputBuffer.amount,
                      paymentInputBuffer.transactionId,

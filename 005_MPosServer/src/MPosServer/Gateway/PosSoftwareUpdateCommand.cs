@@ -28,7 +28,7 @@ namespace MPosServer.Gateway
                 (PosSoftwareUpdateCommandStruct)Marshal.PtrToStructure(gchCommand.AddrOfPinnedObject(), typeof(PosSoftwareUpdateCommandStruct));
             gchCommand.Free();
 
-            MobilePosAdapter.getInstance().posSoftwareUpdate(
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().posSoftwareUpdate(
                  posSoftwareUpdateInputBuffer.updateKitFilename);
             return true;
         }

@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using MPos.ConnectionLayer;
-using MPosServer.Logging;
 namespace MPosServer.Gateway
 {
     class PosSoftwareUpdateCommandPDM: Command
@@ -26,7 +25,7 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)Command.CommandTable.UPDATE_POS_SW_USB)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_POSSOFTWAREUPDATEPDM)
                 return false;
 
             if (command == null || command.Length < Marshal.SizeOf(typeof(PosSoftwareUpdateCommandStructPDM)))
@@ -38,14 +37,14 @@ namespace MPosServer.Gateway
                                             handle.AddrOfPinnedObject(), typeof(PosSoftwareUpdateCommandStructPDM));
             handle.Free();
 
-            MobilePosAdapter.getInstance().posSoftwareUpdatePDM(cs.updateKitFilename, cs.msgToShow, cs.updateOpt);
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().posSoftwareUpdatePDM(cs.updateKitFilename, cs.msgToShow, cs.updateOpt);
             return true;
         }
 
         public override byte[] getResponse()
         {
             PosSoftwareUpdateCommandResponse response = new PosSoftwareUpdateCommandResponse();
-            response.response.type = (byte)CommandTable.UNKNOW;
+            response.response.type = 0;
             response.result = 1;
             return getBytes(response);
 

@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using MPos.ConnectionLayer;
-using MPosServer.Logging;
 namespace MPosServer.Gateway
 {
     class PosSoftwareUpdateCommandWiFi : Command
@@ -36,7 +35,7 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (byte)Command.CommandTable.UPDATE_POS_SW)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_POSSOFTWAREUPDATEREQ)
                 return false;
 
             if (command == null || command.Length < Marshal.SizeOf(typeof(PosSoftwareUpdateCommandStructWiFi)))
@@ -54,14 +53,14 @@ namespace MPosServer.Gateway
             tms.setTmsIpPort(cs.tmsHostStruct.tmsIpPort);
             tms.setTmsTlsCert(cs.tmsHostStruct.tmsTlsCert);
 
-            MobilePosAdapter.getInstance().posSoftwareUpdateReq(cs.msgToShow, cs.updateOpt, tms);
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().posSoftwareUpdateReq(cs.msgToShow, cs.updateOpt, tms);
             return true;
         }
 
         public override byte[] getResponse()
         {
             PosSoftwareUpdateCommandResponse response = new PosSoftwareUpdateCommandResponse();
-            response.response.type = (byte)CommandTable.UNKNOW;
+            response.response.type = 0;
             response.result = 1;
             return getBytes(response);        
         }

@@ -62,7 +62,7 @@ namespace MPosServer.Gateway
         /// </summary>
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (int)CommandType.POS_WIFI_OP)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_POSWIFIOPREQ)
             {
                 return false;
             }
@@ -105,7 +105,7 @@ namespace MPosServer.Gateway
         {
             PosWifiOpResponse posWifiOpResponse = new PosWifiOpResponse();
 
-            posWifiOpResponse.response.type = (int)CommandType.NO_INTERNT_COMMAND;
+            posWifiOpResponse.response.type = 0;
             posWifiOpResponse.result = 1;
 
             return getBytes(posWifiOpResponse);

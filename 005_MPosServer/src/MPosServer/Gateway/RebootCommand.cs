@@ -46,7 +46,7 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command) 
         {
-            if (commandBase.type != (byte)Command.CommandTable.REBOOT)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_REBOOT)
                 return false;
 
             if (command == null || command.Length < Marshal.SizeOf(typeof(RebootCommandStruct)))
@@ -60,14 +60,14 @@ namespace MPosServer.Gateway
 
             logByteArrayInfo(cs.rebootMask,"Reboot MASK From client:");
 
-            MobilePosAdapter.getInstance().reboot(cs.rebootMask);
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().reboot(cs.rebootMask);
            return true;
         }
 
         public override byte[] getResponse() 
         {
             RebootResponse response = new RebootResponse();
-            response.response.type = (byte)CommandTable.UNKNOW;
+            response.response.type = 0;
             response.result = 1;
             return getBytes(response);
         

@@ -27,7 +27,7 @@ namespace MPosServer.Gateway
             ReversePaymentCommandStruct reversePaymentInputBuffer = (ReversePaymentCommandStruct)Marshal.PtrToStructure(gchCommand.AddrOfPinnedObject(), typeof(ReversePaymentCommandStruct));
             gchCommand.Free();
 
-            MobilePosAdapter.getInstance().reversePayment(
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().reversePayment(
                  reversePaymentInputBuffer.terminalId,
                  reversePaymentInputBuffer.paymentIdTrx,
                  reversePaymentInputBuffer.transactionId,

@@ -4,6 +4,10 @@ using System.Runtime.InteropServices;
 
 namespace MPosServer.Gateway
 {
+    /// <summary>
+    /// Reversal of an earlier payment identified by its card and authorization data, under its
+    /// own type; it calls reverseReactivePayment.
+    /// </summary>
     public class ReverseReactivePaymentCommand : Command
     {
 
@@ -48,7 +52,7 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (byte)Command.CommandTable.REVERSE_PAYMENT)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_REVERSEREACTIVEPAYMENT)
                 return false;
 
             if (command == null || command.Length < Marshal.SizeOf(typeof(ReverseReactivePaymentCommandStruct)))
@@ -60,7 +64,7 @@ namespace MPosServer.Gateway
                                         handle.AddrOfPinnedObject(), typeof(ReverseReactivePaymentCommandStruct));
             handle.Free();
 
-            MobilePosAdapter.getInstance().reverseReactivePayment(cs.terminalId, cs.paymentIdTrx, cs.transactionId,
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().reverseReactivePayment(cs.terminalId, cs.paymentIdTrx, cs.transactionId,
                 cs.AIIC, cs.amount, cs.autCode, cs.cardPAN, cs.date, cs.preAuthCode, cs.STAN, cs.time, cs.addDataField47, cs.addDataField48);
 
             return true;
@@ -70,7 +74,8 @@ namespace MPosServer.Gateway
         public override byte[] getResponse()
         {
             ReversePaymentResponse response = new ReversePaymentResponse();
-            response.response.type = (byte)CommandTable.UNKNOW;
+            response.response.type = 0;
+            // Dispatch acknowledgement only.
             response.result = 1;
             return getBytes(response);
         

@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using MPos.ConnectionLayer;
-using MPosServer.Logging;
 namespace MPosServer.Gateway
 {
     public class SendFileRequestToPosCommand : Command
@@ -35,7 +34,7 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
-            if (commandBase.type != (byte)Command.CommandTable.SEND_FILE_TO_POS)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_SENDFILEREQUESTTOPOS)
                 return false;
 
             if (command == null || command.Length < Marshal.SizeOf(typeof(SendFileRequestToPosStruct)))
@@ -46,17 +45,16 @@ namespace MPosServer.Gateway
             SendFileRequestToPosStruct cs = (SendFileRequestToPosStruct)Marshal.PtrToStructure(
                                             handle.AddrOfPinnedObject(), typeof(SendFileRequestToPosStruct));
             handle.Free();
-            cs.fileType = FileType.SERVICE_FILE;
-            FileSendRequest fsr = new FileSendRequest(cs.fileName, cs.fileType, "fileOwner" );
+            FileSendRequest fsr = new FileSendRequest(cs.fileName, cs.fileType, cs.fileOwner);
 
-            MobilePosAdapter.getInstance().sendFileToTerminal(fsr);
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().sendFileToTerminal(fsr);
             return true;
         }
 
         public override byte[] getResponse()
         {
             SendFileRequestToPosResponse response = new SendFileRequestToPosResponse();
-            response.response.type = (byte)CommandTable.UNKNOW;
+            response.response.type = 0;
             response.result = (Int32)1;
             return getBytes(response);
         }

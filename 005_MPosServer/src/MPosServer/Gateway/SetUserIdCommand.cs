@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using MPos.ConnectionLayer;
-using MPosServer.Logging;
 
 namespace MPosServer.Gateway
 {
@@ -27,7 +26,7 @@ namespace MPosServer.Gateway
 
         public override bool run(ref Command.CommandStruct commandBase, byte[] command) 
         {
-            if (commandBase.type != (byte)Command.CommandTable.SET_USER_ID)
+            if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_SETUSERID)
                 return false;
 
             if (command == null || command.Length < Marshal.SizeOf(typeof(SetUserIdStruct)))
@@ -39,7 +38,7 @@ namespace MPosServer.Gateway
                                             handle.AddrOfPinnedObject(), typeof(SetUserIdStruct));
             handle.Free();
 
-            MobilePosAdapter.getInstance().setUserID(cs.userId);
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().setUserID(cs.userId);
            return true;
         }
     }

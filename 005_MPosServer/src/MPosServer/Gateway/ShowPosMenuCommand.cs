@@ -18,7 +18,7 @@ namespace MPosServer.Gateway
 
             // The call runs before the reply is sent, so the client gets its acknowledgement only
             // after the adapter call returns.
-            MobilePosAdapter.getInstance().showPosMenu();
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().showPosMenu();
             return true;
         }
 

@@ -16,7 +16,7 @@ namespace MPosServer.Gateway
                 return false;
             }
             // IsStartedUp can be used afterwards to confirm the new state.
-            MobilePosAdapter.getInstance().shutdown();
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().shutdown();
             return true;
         }
 

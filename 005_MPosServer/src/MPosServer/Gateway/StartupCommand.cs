@@ -18,7 +18,7 @@ namespace MPosServer.Gateway
             }
             // Must run before the payment commands can reach the terminal. Poll IsStartedUp for
             // the outcome.
-            MobilePosAdapter.getInstance().startup();
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().startup();
             return true;
         }
 
