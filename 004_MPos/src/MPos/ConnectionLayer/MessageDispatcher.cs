@@ -408,7 +408,7 @@ namespace MPos.ConnectionLayer
 				} else if(messageType.Equals("8003")){
 					lastTransactionResult = buildDllResult(resultCode, new BufferedTransactionParameters());
 				} else if(messageType.Equals("8004")) {
-					int posClosureResult = operationResponseMessage.getIntegerFieldValue("closureResult", 16);
+					int posClosureResult = operationResponseMessage.getIntegerFieldValue("totalsResult", 16);
 					CloseSessionResultCode closeResultCode = remapClosureResult(posClosureResult);
 					lastTransactionResult = buildCloseSessionResult(resultCode, closeResultCode);
 				} else if(messageType.Equals("8029")){
@@ -573,7 +573,7 @@ namespace MPos.ConnectionLayer
 			result.setApprovalCode("000000");
 			result.setMerchantId(operationResponseMessage.getStringFieldValue("merchantId"));
 			result.setPosMessage("");
-			result.setAddData(operationResponseMessage.getStringFieldValue("field47AddData"));
+			result.setAddData(operationResponseMessage.getStringFieldValue("addData"));
 
 			String extendedTrxId = operationResponseMessage.getStringFieldValue("extTrxId");
 			result.setExtendedTrxId(extendedTrxId);
@@ -629,7 +629,7 @@ namespace MPos.ConnectionLayer
 
             result.setOptype(operationResponseMessage.getIntegerFieldValue("optype", 10));
             result.setPreauth_code(operationResponseMessage.getStringFieldValue("preauth_code"));
-            result.setAddData(operationResponseMessage.getStringFieldValue("field47AddData"));
+            result.setAddData(operationResponseMessage.getStringFieldValue("addData"));
 
             int technologyTypeBitmap = operationResponseMessage.getIntegerFieldValue("technologyType", 16);
             if ((technologyTypeBitmap & 0x0800) != 0)
@@ -773,7 +773,7 @@ namespace MPos.ConnectionLayer
 
             result.SetData(operationResponseMessage.getStringFieldValue("data"));
             result.SetActionValue(operationResponseMessage.getIntegerFieldValue("actionValue", 16));
-            result.SetResult(operationResponseMessage.getIntegerFieldValue("result", 10));
+            result.SetResult(operationResponseMessage.getIntegerFieldValue("result", 16));
             result.SetDataAcquisitionFormatCode(operationResponseMessage.getIntegerFieldValue("dataFormat", 10));
 
             return result;
@@ -790,6 +790,7 @@ namespace MPos.ConnectionLayer
         void buildNullDataAcquisitionResult(DataAcquisitionResult result, DataAcquisitionResultCode dataAcquisitionResultCode)
         {
            TransactionDate transactionDate = new TransactionDate();
+           result.SetResult((int)dataAcquisitionResultCode);
         }
 
         CardInteractionResultExt buildCardInteractionResult(CardInteractionResultCode cardInteractionResultCode) {
@@ -869,6 +870,7 @@ namespace MPos.ConnectionLayer
 		{
 			logger.info(">>>  buildNullCardInteractionResult(CardInteractionResult result, CardInteractionResultCode cardInteractionResultCode)");
 			TransactionDate transactionDate = new TransactionDate();
+			result.SetResultCode((int)cardInteractionResultCode);
 		}
 		
 		/// <summary>
@@ -1239,10 +1241,8 @@ namespace MPos.ConnectionLayer
 				posSoftwareUpdateResultCode = PosSoftwareUpdateResultCode.POS_SOFTWARE_UPDATE_RESULT_FAILED;
 				lastUpdateKitFileDataBlock = 0;
 				
-				// FileInfo on the update kit path is read even for remote updates, so
-				// updateKitFilename must name an existing path in every mode or this throws
-				// outside the try.
-				updateKitFileLength = new FileInfo(updateKitFilename).Length;
+				// A remote update names no local kit (the TMS request passes ""): its size is 0.
+				updateKitFileLength = File.Exists(updateKitFilename) ? new FileInfo(updateKitFilename).Length : 0;
 				
 				// CALL THE COMMAND TO ENABLE THE POS TO DOWNLOAD THE FILE
 				sendPrepareSoftwareUpdateRequestToPos(updateKitFileLength, msgToShow, updateOpt, tmsHost);
@@ -1328,7 +1328,7 @@ namespace MPos.ConnectionLayer
 			Runnable responseReceivedBlock = new Runnable(() =>
 			{
 				int jalreraMposResult = operationResponseMessage.getIntegerFieldValue("result", 16);
-				int posClosureResult = operationResponseMessage.getIntegerFieldValue("closureResult", 16); 
+				int posClosureResult = operationResponseMessage.getIntegerFieldValue("totalsResult", 16); 
 				TransactionResultCode resultCode = remapJalreraMposResult(jalreraMposResult);
 				CloseSessionResultCode closeResultCode = remapClosureResult(posClosureResult);
 				logger.info("received 8004 message with jalreraMposResult=" + jalreraMposResult +
@@ -1549,9 +1549,9 @@ namespace MPos.ConnectionLayer
 
 		private void sendPrimoDllRequestToPos(String terminalId, BankHost bankHost, String idtrx, String tidFlags)
 		{
-			// No new JalreraMessage is created here, so the header and fields are appended to whatever
-			// messageToSend last held.
+			this.messageToSend = new JalreraMessage();
 			this.addHeaderDataToMessageToSend(0x03);
+			this.messageToSend.addStringFieldValue("userId", this.userID);
 			
 			this.messageToSend.addStringFieldValue("gtId", bankHost.getGtId());
 			int gtIndex = bankHost.getGtIndex();
@@ -2316,7 +2316,7 @@ namespace MPos.ConnectionLayer
 									}
 									else if(messageType.Equals("8003") || messageType.Equals("800E") || messageType.Equals("8001") || messageType.Equals("8004") || messageType.Equals("8005") ||
 			                	    messageType.Equals("8007") || messageType.Equals("8009") || messageType.Equals("8029") || messageType.Equals("8028") ||
-			                	    messageType.Equals("8011") || messageType.Equals("8021") || messageType.Equals("8022")) {
+			                	    messageType.Equals("8011") || messageType.Equals("8021") || messageType.Equals("8022") || messageType.Equals("801F")) {
 										Monitor.Pulse(operationCompletedLock);
 									}
 								}
@@ -3225,9 +3225,8 @@ namespace MPos.ConnectionLayer
 		}
 		
 		/// <summary>
-		/// Reads the next block of up to 9216 bytes. A short read (fewer than 9216 bytes, including
-		/// 0 at end of file) marks the last block and closes the stream. A file whose size is an
-		/// exact multiple of 9216 therefore ends with a zero-byte read, and nothing is sent for it.
+		/// Reads the next block of up to 9216 bytes. The block that reaches the end of the file (or a
+		/// short read) is marked as the last one and closes the stream.
 		/// </summary>
 		public void sendNextUpdateKitFileDataBlock()
 		{
@@ -3240,7 +3239,7 @@ namespace MPos.ConnectionLayer
 
 				int bytesRead = updateKitFileInputStream.Read(dataBlock, 0, blockSize);
 				
-				if(bytesRead < blockSize) {
+				if(bytesRead < blockSize || updateKitFileInputStream.Position >= updateKitFileInputStream.Length) {
 					lastUpdateKitFileDataBlock = 1;
 					try
 					{
@@ -3349,7 +3348,7 @@ namespace MPos.ConnectionLayer
 				this.messageToSend.addIntegerFieldValue("amount", amount, 10);
 				this.messageToSend.addStringFieldValue("currency", "978");
 				// 240 is the technology bitmap sent for every refund; callers cannot change it.
-				this.messageToSend.addIntegerFieldValue("technologyBitmap", 240, 10);
+				this.messageToSend.addIntegerFieldValue("technologyBitmap", 240, 16);
 				
 				sendMessageToPos();
 			});
@@ -3476,8 +3475,8 @@ namespace MPos.ConnectionLayer
                 this.addHeaderDataToMessageToSend(0x21);
 
                 this.messageToSend.addStringFieldValue("userId", userID);
-                this.messageToSend.addIntegerFieldValue("actionValue", dataAcquisitionRequest.actionValue, 16);
-                this.messageToSend.addIntegerFieldValue("timeout", dataAcquisitionRequest.timeout, 10);
+                this.messageToSend.addIntegerFieldValue("actionValue", dataAcquisitionRequest.actionValue, 10);
+                this.messageToSend.addIntegerFieldValue("timeout", dataAcquisitionRequest.timeout, 16);
 				this.messageToSend.addStringFieldValue("customerCancel", dataAcquisitionRequest.customerCancel?"1":"0");
 				this.messageToSend.addStringFieldValue("showOnDisplay", dataAcquisitionRequest.showOnDisplay?"1":"0");
 				this.sendMessageToPos();
@@ -3525,7 +3524,7 @@ namespace MPos.ConnectionLayer
 			this.messageToSend.addStringFieldValue("commandCode", cardInteractionRequest.cardInteractionCommand);
 			this.messageToSend.addStringFieldValue("apduCommand", cardInteractionRequest.apduCommands);
 			this.messageToSend.addIntegerFieldValue("huntingTime", cardInteractionRequest.huntingTime, 10);
-			this.messageToSend.addIntegerFieldValue("magOptions", cardInteractionRequest.magOptions, 10);
+			this.messageToSend.addIntegerFieldValue("magOptions", cardInteractionRequest.magOptions, 16);
 			this.messageToSend.addIntegerFieldValue("iccOption", cardInteractionRequest.iccOption, 16);
 			this.messageToSend.addIntegerFieldValue("ctlsOption", cardInteractionRequest.ctlsOption, 16);
 			this.messageToSend.addIntegerFieldValue("samSlot", cardInteractionRequest.samSlot, 10);
@@ -3547,7 +3546,7 @@ namespace MPos.ConnectionLayer
 				this.messageToSend.addStringFieldValue("commandCode", cardInteractionRequest.cardInteractionCommand);
 				this.messageToSend.addStringFieldValue("apduCommand", cardInteractionRequest.apduCommands);
 				this.messageToSend.addIntegerFieldValue("huntingTime", cardInteractionRequest.huntingTime, 10);
-				this.messageToSend.addIntegerFieldValue("magOptions", cardInteractionRequest.magOptions, 10);
+				this.messageToSend.addIntegerFieldValue("magOptions", cardInteractionRequest.magOptions, 16);
 				this.messageToSend.addIntegerFieldValue("iccOption", cardInteractionRequest.iccOption, 16);
 				this.messageToSend.addIntegerFieldValue("ctlsOption", cardInteractionRequest.ctlsOption, 16);
 				this.messageToSend.addIntegerFieldValue("samSlot", cardInteractionRequest.samSlot, 10);
@@ -3739,9 +3738,8 @@ namespace MPos.ConnectionLayer
 					    for(int i = 0; i < posWifiAPListLen; i++)
 						{
 							PosWifiAPdata posWifiAPdata = new PosWifiAPdata();
-							// Each element is split again on ';', the same separator as the list,
-							// so every element gives only an ESSID; RSSI is never filled here.
-							string[] posWifiAPListElement = posWifiAPList[i].Split(';');
+							// Each element is "essid,rssi".
+							string[] posWifiAPListElement = posWifiAPList[i].Split(',');
 							if(posWifiAPListElement != null)
 							{
 								int posWifiAPListElementLen = posWifiAPListElement.Length;

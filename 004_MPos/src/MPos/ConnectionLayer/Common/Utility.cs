@@ -199,17 +199,17 @@ namespace MPos.ConnectionLayer.Common
 
         /// <summary>
         /// Big-endian output: 258 in 2 bytes gives { 0x01, 0x02 }. Bytes above the given length are
-        /// dropped, and modulus overflows int once length goes past 4.
+        /// dropped; a negative value is written as its 32-bit two's complement.
         /// </summary>
         public static byte[] buildByteArrayFromNumericValue(int numericValue, int length)
         {
             byte[] buffer = new byte[length];
-            int modulus = 1;
+            uint unsignedValue = (uint)numericValue;
             //numeric value written from the most significant byte to the least significant byte 
             for (int i = length - 1; i >= 0; i--)
             {
-                buffer[i] = (byte)((numericValue / modulus) % 256);
-                modulus *= 256;
+                buffer[i] = (byte)(unsignedValue % 256);
+                unsignedValue /= 256;
             }
             return buffer;
         }

@@ -361,7 +361,7 @@ namespace MPos.ConnectionLayer.Plugin
                     vEndSessionStr = "GT" + y.ToString() + "TIDAbilitation";
                     jalreraMessage.addStringFieldValue(vEndSessionStr, parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] { 0x9f, 0x86, 0x26 }));
                     vEndSessionStr = "GT" + y.ToString() + "id";
-                    jalreraMessage.addIntegerFieldValue(vEndSessionStr, parseBerEncodedIntegerValue(new byte[] { 0xDF, 0x11 }), 16);
+                    jalreraMessage.addIntegerFieldValue(vEndSessionStr, Utility.buildIntegerValueFromByteArray(findTagValue(tlvDataObjects, new byte[] { 0xDF, 0x11 })), 16);
 
                   
                     var strCurrency = parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] {0x5f, 0x2A });
@@ -445,7 +445,7 @@ namespace MPos.ConnectionLayer.Plugin
             jalreraMessage.addStringFieldValueInSubField(paramArray, "cashBackCreditPayment", parseBerEncodedAsciiHexValue(AcqStructObjects, new byte[] { 0x9f, 0x86, 0x40 }));
             jalreraMessage.addStringFieldValueInSubField(paramArray, "cashBackCreditPaymentNumber", parseBerEncodedAsciiHexValue(AcqStructObjects, new byte[] { 0x9f, 0x86, 0x51 }));
             jalreraMessage.addStringFieldValueInSubField(paramArray, "tipCreditPayment", parseBerEncodedAsciiHexValue(AcqStructObjects, new byte[] { 0x9f, 0x86, 0x41 }));
-            jalreraMessage.addStringFieldValueInSubField(paramArray, "tipCreditPaymentNumber", parseBerEncodedAsciiHexValue(AcqStructObjects, new byte[] { 0x9f, 0x86, 0x53 }));
+            jalreraMessage.addStringFieldValueInSubField(paramArray, "tipCreditPaymentNumber", parseBerEncodedAsciiHexValue(AcqStructObjects, new byte[] { 0x9f, 0x86, 0x52 }));
             jalreraMessage.addStringFieldValueInSubField(paramArray, "refundCredit", parseBerEncodedAsciiHexValue(AcqStructObjects, new byte[] { 0x9f, 0x86, 0x44 }));
             jalreraMessage.addStringFieldValueInSubField(paramArray, "refundCreditNumber", parseBerEncodedAsciiHexValue(AcqStructObjects, new byte[] { 0x9f, 0x86, 0x55 }));
             jalreraMessage.addStringFieldValueInSubField(paramArray, "ToNotifyPayment", parseBerEncodedAsciiHexValue(AcqStructObjects, new byte[] { 0x9f, 0x86, 0x45 }));
