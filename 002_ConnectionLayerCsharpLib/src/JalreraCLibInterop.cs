@@ -12,6 +12,17 @@ namespace Connection.Layer.Csharp.Lib
 	/// </summary>
 	public class JalreraCLibInterop
 	{
+		/// <summary>
+		/// Outside Windows the library is libMobilePosAdapterCLib.so beside this assembly, a name the
+		/// runtime does not derive from "MobilePosAdapterCLib.dll" by itself.
+		/// </summary>
+		static JalreraCLibInterop()
+		{
+			NativeLibrary.SetDllImportResolver(typeof(JalreraCLibInterop).Assembly, (libraryName, assembly, searchPath) =>
+				libraryName == "MobilePosAdapterCLib.dll" && !OperatingSystem.IsWindows()
+					? NativeLibrary.Load("libMobilePosAdapterCLib.so", assembly, DllImportSearchPath.AssemblyDirectory)
+					: IntPtr.Zero);
+		}
 
 		[DllImport("MobilePosAdapterCLib.dll", CallingConvention = CallingConvention.Cdecl)]
 		internal static extern void MobilePosAdapter_reboot();
@@ -241,7 +252,7 @@ namespace Connection.Layer.Csharp.Lib
 	/// a layout that matches the native struct.
 	/// </summary>
 	[DllImport("MobilePosAdapterCLib.dll", CallingConvention = CallingConvention.Cdecl)]
-	internal static extern int MobilePosAdapter_getServiceOperationReceipt(Receipt receipt);
+	internal static extern int MobilePosAdapter_getServiceOperationReceipt([Out] Receipt receipt);
 	
 	[DllImport("MobilePosAdapterCLib.dll", CallingConvention = CallingConvention.Cdecl)]
 	internal static extern int MobilePosAdapter_getPosSoftwareUpdateResult();

@@ -483,7 +483,7 @@ namespace Connection.Layer.Csharp.Lib
             }
 
             var result = (CardInteractionResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
-                JalreraCLibInterop.MobilePosAdapter_getCardInteractionResultAscii(), typeof(CardInteractionResult));
+                JalreraCLibInterop.MobilePosAdapter_getCardInteractionResult(), typeof(CardInteractionResult));
 
             return result;
         }
@@ -517,7 +517,7 @@ namespace Connection.Layer.Csharp.Lib
             }
 
             var result = (DataAcquisitionResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
-                JalreraCLibInterop.MobilePosAdapter_getCardInteractionResultAscii(), typeof(DataAcquisitionResult));
+                JalreraCLibInterop.MobilePosAdapter_getDataAcquisitionResult(), typeof(DataAcquisitionResult));
 
             return result;
         }
