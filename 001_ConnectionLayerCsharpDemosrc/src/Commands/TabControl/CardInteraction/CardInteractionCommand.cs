@@ -32,8 +32,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.CardInteraction
                     iccOption = _cardInteractionViewModel.IccOption,
                     ctlsOption = _cardInteractionViewModel.CtlsOption,
                     samSlot = _cardInteractionViewModel.SamSlot,
-                    powerOff = _cardInteractionViewModel.PowerOff,
-                    lastcmd = _cardInteractionViewModel.LastCommand
+                    powerOff = _cardInteractionViewModel.PowerOff != 0,
+                    lastcmd = _cardInteractionViewModel.LastCommand != 0
                 };
 
                 HeaderBar.PosStatus = "POS_CARD_INTERACTION_RUNNING";

@@ -28,8 +28,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Dll
                 {
                     actionValue = _dataAcquisitionViewModel.ActionValue,
                     timeout = _dataAcquisitionViewModel.Timeout,
-                    customerCancel = _dataAcquisitionViewModel.CustomerCancel,
-                    showOnDisplay = _dataAcquisitionViewModel.ShowOnDisplay
+                    customerCancel = _dataAcquisitionViewModel.CustomerCancel != 0,
+                    showOnDisplay = _dataAcquisitionViewModel.ShowOnDisplay != 0
                 };
 
                 HeaderBar.PosStatus = "POS_DATA_ACQUISITION_RUNNING";
@@ -43,8 +43,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Dll
                     HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
 
                     _dataAcquisitionViewModel.Result = dataAcquisitionResult.result;
-                    // Both fields receive the same result value.
-                    _dataAcquisitionViewModel.ActionValueResult = dataAcquisitionResult.result;
+                    // The action value the terminal answered, beside the result code.
+                    _dataAcquisitionViewModel.ActionValueResult = dataAcquisitionResult.actionValue;
                     _dataAcquisitionViewModel.FormatCode = dataAcquisitionResult.formatCode;
                     _dataAcquisitionViewModel.Data = dataAcquisitionResult.data;
                 }

@@ -38,7 +38,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Dll
                     tlsCertificateId = _dllViewModel.TlsCertificateId,
                     personalizationId = _dllViewModel.PersonalizationId ?? "",
                     gtIndex = _dllViewModel.GtIndex,
-                    ignoreConnectionParameters = _dllViewModel.IgnoreConnectionParameters
+                    ignoreConnectionParameters = _dllViewModel.IgnoreConnectionParameters != 0
                 };
 
                 HeaderBar.PosStatus = "POS_DLL_RUNNING";
@@ -56,7 +56,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Dll
 
                     // Rows are assumed present; a null list throws after the status already says
                     // completed.
-                    foreach (var receiptLine in dllResult.responseBase.receipt.rows!)
+                    foreach (var receiptLine in dllResult.responseBase.receipt.rows!.Take(dllResult.responseBase.receipt.numReceiptRows))
                     {
                         receipt.Append(receiptLine.text);
                         // Each row ends with a Windows line ending, as in the last transaction

@@ -31,7 +31,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Other
 
                 // Rows are assumed present; a null list throws here after the status already says
                 // completed.
-                foreach (var receiptLine in gtrx.receipt.rows!)
+                foreach (var receiptLine in gtrx.receipt.rows!.Take(gtrx.receipt.numReceiptRows))
                 {
                     receipt.Append(receiptLine.text);
                     // Windows line ending, so two rows "A" and "B" become "A\r\nB\r\n".

@@ -1,6 +1,5 @@
 using Connection.Layer.Csharp.Demo.src.ViewModel.HeaderBar;
 using Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.PreAuthorization;
-using Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Sale;
 using Connection.Layer.Csharp.Lib;
 using Connection.Layer.Csharp.Lib.src.Model;
 using System.Linq.Expressions;
@@ -34,7 +33,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.PreAuthorization
                 // The amount goes to the library as entered, with no check here.
                 int amount = _preAuthorizationViewModel.Amount;
 
-                Lib.src.Model.PreAuthorizationResult preAuthorizationResult = await JalreraLib.IntegratedPreAuthorization(amount);
+                Lib.src.Model.PreAuthorizationResult preAuthorizationResult = await JalreraLib.IntegrativeAuthorization(amount, _preAuthorizationViewModel.PreAuthorizationCode, "", "");
 
                 // On a null result the header stays on "running" and the view keeps its values.
                 if (preAuthorizationResult != null)
@@ -43,20 +42,18 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.PreAuthorization
                     HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
                     // Replaces whatever the last pre-authorization command wrote into the shared
                     // view.
-                    _preAuthorizationViewModel.Result = preAuthorizationResult.Result;
-                    _preAuthorizationViewModel.ErrorCode = preAuthorizationResult.ErrorCode;
-                    _preAuthorizationViewModel.Message1 = preAuthorizationResult.Message1;
-                    _preAuthorizationViewModel.Message2 = preAuthorizationResult.Message2;
-                    _preAuthorizationViewModel.Message3 = preAuthorizationResult.Message3;
-                    _preAuthorizationViewModel.CardEntryMode = preAuthorizationResult.CardEntryMode;
-                    _preAuthorizationViewModel.CardHolderVerificationMethod = preAuthorizationResult.CardHolderVerificationMethod;
-                    _preAuthorizationViewModel.ReceiptIsPresent = preAuthorizationResult.ReceiptIsPresent;
+                    _preAuthorizationViewModel.Result = preAuthorizationResult.responseBase.transactionResult;
+                    _preAuthorizationViewModel.ErrorCode = preAuthorizationResult.actionCode;
+                    _preAuthorizationViewModel.Message1 = preAuthorizationResult.posMessage;
+                    _preAuthorizationViewModel.CardEntryMode = preAuthorizationResult.technologyType;
+                    _preAuthorizationViewModel.CardHolderVerificationMethod = preAuthorizationResult.receiptExtendedData.cvmr;
+                    _preAuthorizationViewModel.ReceiptIsPresent = preAuthorizationResult.responseBase.isReceiptPresent;
                     // Only receipt and rows are null-checked.
                     if (preAuthorizationResult.responseBase.receipt != null && preAuthorizationResult.responseBase.receipt.rows != null)
                     {
                         var receipt = new System.Text.StringBuilder();
                         // Writes one CRLF-terminated line per row.
-                        foreach (var receiptLine in preAuthorizationResult.responseBase.receipt.rows)
+                        foreach (var receiptLine in preAuthorizationResult.responseBase.receipt.rows.Take(preAuthorizationResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

@@ -1,6 +1,5 @@
 using Connection.Layer.Csharp.Demo.src.ViewModel.HeaderBar;
 using Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.PreAuthorization;
-using Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Sale;
 using Connection.Layer.Csharp.Lib;
 using Connection.Layer.Csharp.Lib.src.Model;
 using System.Linq.Expressions;
@@ -34,7 +33,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.PreAuthorization
                 // Sent as entered, with no range check here.
                 int amount = _preAuthorizationViewModel.Amount;
 
-                Lib.src.Model.PreAuthorizationResult preAuthorizationResult = await JalreraLib.PreAuthorization(amount);
+                Lib.src.Model.PreAuthorizationResult preAuthorizationResult = await JalreraLib.PreAuthorization(amount, "", "");
 
                 // A null result leaves the header on "running" and does not update the view.
                 if (preAuthorizationResult != null)
@@ -42,20 +41,18 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.PreAuthorization
                     HeaderBar.PosStatus = PosStatusJava.POS_PAYMENT_COMPLETED.ToString();
                     HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
                     // Replaces the previous contents of the shared view.
-                    _preAuthorizationViewModel.Result = preAuthorizationResult.Result;
-                    _preAuthorizationViewModel.ErrorCode = preAuthorizationResult.ErrorCode;
-                    _preAuthorizationViewModel.Message1 = preAuthorizationResult.Message1;
-                    _preAuthorizationViewModel.Message2 = preAuthorizationResult.Message2;
-                    _preAuthorizationViewModel.Message3 = preAuthorizationResult.Message3;
-                    _preAuthorizationViewModel.CardEntryMode = preAuthorizationResult.CardEntryMode;
-                    _preAuthorizationViewModel.CardHolderVerificationMethod = preAuthorizationResult.CardHolderVerificationMethod;
-                    _preAuthorizationViewModel.ReceiptIsPresent = preAuthorizationResult.ReceiptIsPresent;
+                    _preAuthorizationViewModel.Result = preAuthorizationResult.responseBase.transactionResult;
+                    _preAuthorizationViewModel.ErrorCode = preAuthorizationResult.actionCode;
+                    _preAuthorizationViewModel.Message1 = preAuthorizationResult.posMessage;
+                    _preAuthorizationViewModel.CardEntryMode = preAuthorizationResult.technologyType;
+                    _preAuthorizationViewModel.CardHolderVerificationMethod = preAuthorizationResult.receiptExtendedData.cvmr;
+                    _preAuthorizationViewModel.ReceiptIsPresent = preAuthorizationResult.responseBase.isReceiptPresent;
                     // responseBase is assumed non-null; only receipt and rows are tested.
                     if (preAuthorizationResult.responseBase.receipt != null && preAuthorizationResult.responseBase.receipt.rows != null)
                     {
                         var receipt = new System.Text.StringBuilder();
                         // Each row becomes one CRLF-terminated line.
-                        foreach (var receiptLine in preAuthorizationResult.responseBase.receipt.rows)
+                        foreach (var receiptLine in preAuthorizationResult.responseBase.receipt.rows.Take(preAuthorizationResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

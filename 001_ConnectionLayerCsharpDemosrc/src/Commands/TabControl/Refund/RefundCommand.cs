@@ -1,6 +1,5 @@
 using Connection.Layer.Csharp.Demo.src.ViewModel.HeaderBar;
 using Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Refund;
-using Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Sale;
 using Connection.Layer.Csharp.Lib;
 using Connection.Layer.Csharp.Lib.src.Model;
 using System.Linq.Expressions;
@@ -43,20 +42,18 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Refund
                 {
                     HeaderBar.PosStatus = PosStatusJava.POS_PAYMENT_COMPLETED.ToString();
                     HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
-                    _refundViewModel.Result = refundResult.Result;
-                    _refundViewModel.ErrorCode = refundResult.ErrorCode;
-                    _refundViewModel.Message1 = refundResult.Message1;
-                    _refundViewModel.Message2 = refundResult.Message2;
-                    _refundViewModel.Message3 = refundResult.Message3;
-                    _refundViewModel.CardEntryMode = refundResult.CardEntryMode;
-                    _refundViewModel.CardHolderVerificationMethod = refundResult.CardHolderVerificationMethod;
-                    _refundViewModel.ReceiptIsPresent = refundResult.ReceiptIsPresent;
+                    _refundViewModel.Result = refundResult.responseBase.transactionResult;
+                    _refundViewModel.ErrorCode = refundResult.actionCode;
+                    _refundViewModel.Message1 = refundResult.posMessage;
+                    _refundViewModel.CardEntryMode = refundResult.technologyType;
+                    _refundViewModel.CardHolderVerificationMethod = refundResult.receiptExtendedData.cvmr;
+                    _refundViewModel.ReceiptIsPresent = refundResult.responseBase.isReceiptPresent;
                     // Only receipt and rows are checked for null.
                     if (refundResult.responseBase.receipt != null && refundResult.responseBase.receipt.rows != null)
                     {
                         var receipt = new System.Text.StringBuilder();
                         // One CRLF-terminated line per row.
-                        foreach (var receiptLine in refundResult.responseBase.receipt.rows)
+                        foreach (var receiptLine in refundResult.responseBase.receipt.rows.Take(refundResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

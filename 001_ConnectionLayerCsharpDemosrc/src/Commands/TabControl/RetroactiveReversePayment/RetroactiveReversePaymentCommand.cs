@@ -28,63 +28,39 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.RetroactiveRevers
             {
                 HeaderBar.PosStatus = PosStatusJava.POS_PAYMENT_REVERSAL_RUNNING.ToString();
 
-                var retroactiveReversalData = new RetroactiveReversalData();
-
-                // The original date is copied from the view as it is, with no check here.
-                retroactiveReversalData.orgDate = _retroactiveReversePaymentViewModel.OriginDate;
-
-                // The flags are tested in a fixed order and the first one set wins; if several are
-                // set, manual entry takes priority over stripe, then chip contact, contactless and
-                // chip-stripe-contactless.
-                if (_retroactiveReversePaymentViewModel.IsManual)
+                // The original transaction's fields are copied from the view as typed, with no
+                // check here.
+                var retroactiveReversalData = new RetroactiveReversalData
                 {
-                    retroactiveReversalData.cardholderDetector = ECardholderDetector.BY_MANUAL_TRANSIT;
-                    // The card number and expiry date are filled in only for manual entry; the
-                    // other detectors leave them unset.
-                    retroactiveReversalData.maCardNbr = _retroactiveReversePaymentViewModel.ManualCardNumber;
-                    retroactiveReversalData.maCardExpiryDate = _retroactiveReversePaymentViewModel.ManualCardExpiryDate;
-                }
-                else if (_retroactiveReversePaymentViewModel.IsStripe)
-                {
-                    retroactiveReversalData.cardholderDetector = ECardholderDetector.BY_STRIPE;
-                }
-                else if (_retroactiveReversePaymentViewModel.IsChipContact)
-                {
-                    retroactiveReversalData.cardholderDetector = ECardholderDetector.BY_CHIP_CONTACT;
-                }
-                else if (_retroactiveReversePaymentViewModel.IsChipContactless)
-                {
-                    retroactiveReversalData.cardholderDetector = ECardholderDetector.BY_CHIP_CONTACTLESS;
-                }
-                else if (_retroactiveReversePaymentViewModel.IsChipStripeContactless)
-                {
-                    retroactiveReversalData.cardholderDetector = ECardholderDetector.BY_CHIP_STRIPE_CONTACTLESS;
-                }
-                else
-                    retroactiveReversalData.cardholderDetector = ECardholderDetector.NONE;
+                    cardPAN = _retroactiveReversePaymentViewModel.CardPan,
+                    AIIC = _retroactiveReversePaymentViewModel.Aiic,
+                    amount = _retroactiveReversePaymentViewModel.Amount,
+                    autCode = _retroactiveReversePaymentViewModel.AutCode,
+                    STAN = _retroactiveReversePaymentViewModel.Stan,
+                    date = _retroactiveReversePaymentViewModel.Date,
+                    time = _retroactiveReversePaymentViewModel.Time,
+                    preAuthCode = _retroactiveReversePaymentViewModel.PreAuthCode
+                };
 
                 // Reuses the payment reversal statuses in the header, not statuses of its own.
-                Lib.src.Model.ReversalResult reversalResult = await JalreraLib.RetroactiveReversalPayment(retroactiveReversalData);
+                Lib.src.Model.ReversalResult reversalResult = await JalreraLib.RetroactiveReversePayment(retroactiveReversalData, "", "");
 
                 // A null result leaves the header on "running" and does not touch the view.
                 if (reversalResult != null)
                 {
                     HeaderBar.PosStatus = PosStatusJava.POS_PAYMENT_REVERSAL_COMPLETED.ToString();
                     HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
-                    _retroactiveReversePaymentViewModel.Result = reversalResult.Result;
-                    _retroactiveReversePaymentViewModel.ErrorCode = reversalResult.ErrorCode;
-                    _retroactiveReversePaymentViewModel.Message1 = reversalResult.Message1;
-                    _retroactiveReversePaymentViewModel.Message2 = reversalResult.Message2;
-                    _retroactiveReversePaymentViewModel.Message3 = reversalResult.Message3;
-                    _retroactiveReversePaymentViewModel.CardEntryMode = reversalResult.CardEntryMode;
-                    _retroactiveReversePaymentViewModel.CardHolderVerificationMethod = reversalResult.CardHolderVerificationMethod;
-                    _retroactiveReversePaymentViewModel.ReceiptIsPresent = reversalResult.ReceiptIsPresent;
+                    _retroactiveReversePaymentViewModel.Result = reversalResult.responseBase.transactionResult;
+                    _retroactiveReversePaymentViewModel.ErrorCode = reversalResult.actionCode;
+                    _retroactiveReversePaymentViewModel.CardEntryMode = reversalResult.technologyType;
+                    _retroactiveReversePaymentViewModel.CardHolderVerificationMethod = reversalResult.receiptExtendedData.cvmr;
+                    _retroactiveReversePaymentViewModel.ReceiptIsPresent = reversalResult.responseBase.isReceiptPresent;
                     // Only receipt and rows are checked; responseBase itself is assumed non-null.
                     if (reversalResult.responseBase.receipt != null && reversalResult.responseBase.receipt.rows != null)
                     {
                         var receipt = new System.Text.StringBuilder();
                         // Each row becomes one line ending in CRLF.
-                        foreach (var receiptLine in reversalResult.responseBase.receipt.rows)
+                        foreach (var receiptLine in reversalResult.responseBase.receipt.rows.Take(reversalResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

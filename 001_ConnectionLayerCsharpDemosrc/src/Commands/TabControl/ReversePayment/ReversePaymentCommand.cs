@@ -37,20 +37,17 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.ReversePayment
                     HeaderBar.PosStatus = PosStatusJava.POS_PAYMENT_REVERSAL_COMPLETED.ToString();
                     // Read after the await, so it is the event raised for this reversal.
                     HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
-                    _reversePaymentViewModel.Result = reversalResult.Result;
-                    _reversePaymentViewModel.ErrorCode = reversalResult.ErrorCode;
-                    _reversePaymentViewModel.Message1 = reversalResult.Message1;
-                    _reversePaymentViewModel.Message2 = reversalResult.Message2;
-                    _reversePaymentViewModel.Message3 = reversalResult.Message3;
-                    _reversePaymentViewModel.CardEntryMode = reversalResult.CardEntryMode;
-                    _reversePaymentViewModel.CardHolderVerificationMethod = reversalResult.CardHolderVerificationMethod;
-                    _reversePaymentViewModel.ReceiptIsPresent = reversalResult.ReceiptIsPresent;
+                    _reversePaymentViewModel.Result = reversalResult.responseBase.transactionResult;
+                    _reversePaymentViewModel.ErrorCode = reversalResult.actionCode;
+                    _reversePaymentViewModel.CardEntryMode = reversalResult.technologyType;
+                    _reversePaymentViewModel.CardHolderVerificationMethod = reversalResult.receiptExtendedData.cvmr;
+                    _reversePaymentViewModel.ReceiptIsPresent = reversalResult.responseBase.isReceiptPresent;
                     // responseBase is assumed non-null; only its receipt and rows are tested.
                     if (reversalResult.responseBase.receipt != null && reversalResult.responseBase.receipt.rows != null)
                     {
                         var receipt = new System.Text.StringBuilder();
                         // One CRLF-terminated line per receipt row.
-                        foreach (var receiptLine in reversalResult.responseBase.receipt.rows)
+                        foreach (var receiptLine in reversalResult.responseBase.receipt.rows.Take(reversalResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

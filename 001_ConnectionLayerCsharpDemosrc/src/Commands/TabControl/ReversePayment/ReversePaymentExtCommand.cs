@@ -30,27 +30,24 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.ReversePayment
                 // header cannot tell the two apart.
                 HeaderBar.PosStatus = PosStatusJava.POS_PAYMENT_REVERSAL_RUNNING.ToString();
 
-                Lib.src.Model.ReversalResult reversalResult = await JalreraLib.ReversePaymentExt();
+                Lib.src.Model.ReversalResult reversalResult = await JalreraLib.ReversePaymentExt(_reversePaymentViewModel.AddDataField47, _reversePaymentViewModel.AddDataField48);
 
                 // A null result leaves the header on "running" and keeps the earlier view values.
                 if (reversalResult != null)
                 {
                     HeaderBar.PosStatus = PosStatusJava.POS_PAYMENT_REVERSAL_COMPLETED.ToString();
                     HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
-                    _reversePaymentViewModel.Result = reversalResult.Result;
-                    _reversePaymentViewModel.ErrorCode = reversalResult.ErrorCode;
-                    _reversePaymentViewModel.Message1 = reversalResult.Message1;
-                    _reversePaymentViewModel.Message2 = reversalResult.Message2;
-                    _reversePaymentViewModel.Message3 = reversalResult.Message3;
-                    _reversePaymentViewModel.CardEntryMode = reversalResult.CardEntryMode;
-                    _reversePaymentViewModel.CardHolderVerificationMethod = reversalResult.CardHolderVerificationMethod;
-                    _reversePaymentViewModel.ReceiptIsPresent = reversalResult.ReceiptIsPresent;
+                    _reversePaymentViewModel.Result = reversalResult.responseBase.transactionResult;
+                    _reversePaymentViewModel.ErrorCode = reversalResult.actionCode;
+                    _reversePaymentViewModel.CardEntryMode = reversalResult.technologyType;
+                    _reversePaymentViewModel.CardHolderVerificationMethod = reversalResult.receiptExtendedData.cvmr;
+                    _reversePaymentViewModel.ReceiptIsPresent = reversalResult.responseBase.isReceiptPresent;
                     // Only receipt and rows are null-checked, not responseBase.
                     if (reversalResult.responseBase.receipt != null && reversalResult.responseBase.receipt.rows != null)
                     {
                         var receipt = new System.Text.StringBuilder();
                         // Each row is written as its own CRLF-terminated line.
-                        foreach (var receiptLine in reversalResult.responseBase.receipt.rows)
+                        foreach (var receiptLine in reversalResult.responseBase.receipt.rows.Take(reversalResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

@@ -73,7 +73,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
                         var receipt = new System.Text.StringBuilder();
                         // Each row becomes one line ending in CRLF; for example, two rows "A" and
                         // "B" give "A\r\nB\r\n". An empty rows list gives an empty string.
-                        foreach (var receiptLine in localTotalsResult.responseBase.receipt.rows)
+                        foreach (var receiptLine in localTotalsResult.responseBase.receipt.rows.Take(localTotalsResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

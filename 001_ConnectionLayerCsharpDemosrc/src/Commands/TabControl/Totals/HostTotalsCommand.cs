@@ -68,7 +68,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
                         var receipt = new System.Text.StringBuilder();
                         // One CRLF-terminated line per row, so three rows give three lines each
                         // ending in "\r\n".
-                        foreach (var receiptLine in localTotalsResult.responseBase.receipt.rows)
+                        foreach (var receiptLine in localTotalsResult.responseBase.receipt.rows.Take(localTotalsResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

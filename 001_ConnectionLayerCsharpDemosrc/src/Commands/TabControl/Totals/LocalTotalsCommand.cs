@@ -66,7 +66,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
                         var receipt = new System.Text.StringBuilder();
                         // Rows are joined with a trailing CRLF on each, for example "X" alone
                         // gives "X\r\n".
-                        foreach (var receiptLine in localTotalsResult.responseBase.receipt.rows)
+                        foreach (var receiptLine in localTotalsResult.responseBase.receipt.rows.Take(localTotalsResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

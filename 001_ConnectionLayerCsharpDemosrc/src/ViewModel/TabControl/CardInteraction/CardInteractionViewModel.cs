@@ -257,6 +257,36 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.CardInteraction
         }
 
         /// <summary>
+        /// The response in its hex and ASCII forms, between which ConvertToAsciiCommand switches
+        /// Response.
+        /// </summary>
+        public string? ResponseHex
+        {
+            get => _posInteraction.InteractionResponse.ResponseHex;
+            set
+            {
+                if (_posInteraction.InteractionResponse.ResponseHex != value)
+                {
+                    _posInteraction.InteractionResponse.ResponseHex = value;
+                    OnPropertyChanged(nameof(ResponseHex));
+                }
+            }
+        }
+
+        public string? ResponseAscii
+        {
+            get => _posInteraction.InteractionResponse.ResponseAscii;
+            set
+            {
+                if (_posInteraction.InteractionResponse.ResponseAscii != value)
+                {
+                    _posInteraction.InteractionResponse.ResponseAscii = value;
+                    OnPropertyChanged(nameof(ResponseAscii));
+                }
+            }
+        }
+
+        /// <summary>
         /// Bound to the button that runs the card exchange with the current request values.
         /// </summary>
         public ICommand CardInteraction { get; }

@@ -1,6 +1,5 @@
 using System.Windows.Input;
 using Connection.Layer.Csharp.Demo.src.Commands.TabControl.Other;
-using Connection.Layer.Csharp.Demo.src.Manager;
 using Connection.Layer.Csharp.Demo.src.ViewModel.HeaderBar;
 using Connection.Layer.Csharp.Lib;
 using System.Windows;

@@ -1,5 +1,4 @@
 using Connection.Layer.Csharp.Demo.src.Commands.TabControl.PreAuthorization;
-using Connection.Layer.Csharp.Demo.src.Manager;
 using Connection.Layer.Csharp.Demo.src.Model;
 using Connection.Layer.Csharp.Demo.src.ViewModel.HeaderBar;
 using Connection.Layer.Csharp.Lib;
@@ -144,6 +143,96 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Payment
                 {
                     _posPayment.PosOperationResultBase.Merchant = value;
                     OnPropertyChanged(nameof(Merchant));
+                }
+            }
+        }
+
+        /// <summary>
+        /// The amounts as the commands send them.
+        /// </summary>
+        public int Amount => _posPayment!.PaymentAmount;
+
+        public int CashbackAmount => _posPayment!.PaymentCashbackAmount;
+
+        /// <summary>
+        /// Outcome fields of the last operation, written by the commands: the transaction result
+        /// code, the host action code, the terminal message, the card technology, the cardholder
+        /// verification results and whether a receipt came.
+        /// </summary>
+        public int Result
+        {
+            get => _posPayment!.PosOperationResultBase.Result;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.Result != value)
+                {
+                    _posPayment.PosOperationResultBase.Result = value;
+                    OnPropertyChanged(nameof(Result));
+                }
+            }
+        }
+
+        public string? ErrorCode
+        {
+            get => _posPayment!.PosOperationResultBase.ErrorCode;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.ErrorCode != value)
+                {
+                    _posPayment.PosOperationResultBase.ErrorCode = value;
+                    OnPropertyChanged(nameof(ErrorCode));
+                }
+            }
+        }
+
+        public string? Message1
+        {
+            get => _posPayment!.PosOperationResultBase.Message1;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.Message1 != value)
+                {
+                    _posPayment.PosOperationResultBase.Message1 = value;
+                    OnPropertyChanged(nameof(Message1));
+                }
+            }
+        }
+
+        public int CardEntryMode
+        {
+            get => _posPayment!.PosOperationResultBase.CardEntryMode;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.CardEntryMode != value)
+                {
+                    _posPayment.PosOperationResultBase.CardEntryMode = value;
+                    OnPropertyChanged(nameof(CardEntryMode));
+                }
+            }
+        }
+
+        public string? CardHolderVerificationMethod
+        {
+            get => _posPayment!.PosOperationResultBase.CardHolderVerificationMethod;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.CardHolderVerificationMethod != value)
+                {
+                    _posPayment.PosOperationResultBase.CardHolderVerificationMethod = value;
+                    OnPropertyChanged(nameof(CardHolderVerificationMethod));
+                }
+            }
+        }
+
+        public int ReceiptIsPresent
+        {
+            get => _posPayment!.PosOperationResultBase.ReceiptIsPresent;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.ReceiptIsPresent != value)
+                {
+                    _posPayment.PosOperationResultBase.ReceiptIsPresent = value;
+                    OnPropertyChanged(nameof(ReceiptIsPresent));
                 }
             }
         }

@@ -1,5 +1,4 @@
 using Connection.Layer.Csharp.Demo.src.Commands.TabControl.PreAuthorization;
-using Connection.Layer.Csharp.Demo.src.Manager;
 using Connection.Layer.Csharp.Demo.src.Model;
 using Connection.Layer.Csharp.Demo.src.ViewModel.HeaderBar;
 using Connection.Layer.Csharp.Lib;
@@ -100,6 +99,94 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.PreAuthorization
                 {
                     _posPreAuthorization.PosOperationResultBase.Merchant = value;
                     OnPropertyChanged(nameof(Merchant));
+                }
+            }
+        }
+
+        /// <summary>
+        /// The amount as the commands send it.
+        /// </summary>
+        public int Amount => _posPreAuthorization!.PreAuthorizationAmount;
+
+        /// <summary>
+        /// Outcome fields of the last operation, written by the commands: the transaction result
+        /// code, the host action code, the terminal message, the card technology, the cardholder
+        /// verification results and whether a receipt came.
+        /// </summary>
+        public int Result
+        {
+            get => _posPreAuthorization!.PosOperationResultBase.Result;
+            set
+            {
+                if (_posPreAuthorization!.PosOperationResultBase.Result != value)
+                {
+                    _posPreAuthorization.PosOperationResultBase.Result = value;
+                    OnPropertyChanged(nameof(Result));
+                }
+            }
+        }
+
+        public string? ErrorCode
+        {
+            get => _posPreAuthorization!.PosOperationResultBase.ErrorCode;
+            set
+            {
+                if (_posPreAuthorization!.PosOperationResultBase.ErrorCode != value)
+                {
+                    _posPreAuthorization.PosOperationResultBase.ErrorCode = value;
+                    OnPropertyChanged(nameof(ErrorCode));
+                }
+            }
+        }
+
+        public string? Message1
+        {
+            get => _posPreAuthorization!.PosOperationResultBase.Message1;
+            set
+            {
+                if (_posPreAuthorization!.PosOperationResultBase.Message1 != value)
+                {
+                    _posPreAuthorization.PosOperationResultBase.Message1 = value;
+                    OnPropertyChanged(nameof(Message1));
+                }
+            }
+        }
+
+        public int CardEntryMode
+        {
+            get => _posPreAuthorization!.PosOperationResultBase.CardEntryMode;
+            set
+            {
+                if (_posPreAuthorization!.PosOperationResultBase.CardEntryMode != value)
+                {
+                    _posPreAuthorization.PosOperationResultBase.CardEntryMode = value;
+                    OnPropertyChanged(nameof(CardEntryMode));
+                }
+            }
+        }
+
+        public string? CardHolderVerificationMethod
+        {
+            get => _posPreAuthorization!.PosOperationResultBase.CardHolderVerificationMethod;
+            set
+            {
+                if (_posPreAuthorization!.PosOperationResultBase.CardHolderVerificationMethod != value)
+                {
+                    _posPreAuthorization.PosOperationResultBase.CardHolderVerificationMethod = value;
+                    OnPropertyChanged(nameof(CardHolderVerificationMethod));
+                }
+            }
+        }
+
+        public int ReceiptIsPresent
+        {
+            get => _posPreAuthorization!.PosOperationResultBase.ReceiptIsPresent;
+            set
+            {
+                if (_posPreAuthorization!.PosOperationResultBase.ReceiptIsPresent != value)
+                {
+                    _posPreAuthorization.PosOperationResultBase.ReceiptIsPresent = value;
+                    OnPropertyChanged(nameof(ReceiptIsPresent));
                 }
             }
         }

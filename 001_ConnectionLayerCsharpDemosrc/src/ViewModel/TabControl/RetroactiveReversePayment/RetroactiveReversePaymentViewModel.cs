@@ -1,5 +1,4 @@
 using Connection.Layer.Csharp.Demo.src.Commands.TabControl.RetroactiveReversePayment;
-using Connection.Layer.Csharp.Demo.src.Manager;
 using Connection.Layer.Csharp.Demo.src.Model;
 using Connection.Layer.Csharp.Demo.src.ViewModel.HeaderBar;
 using Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Other;
@@ -177,6 +176,76 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.RetroactiveRever
                 {
                     _posRetroactiveReversal.PosOperationResultBase.Merchant = value;
                     OnPropertyChanged(nameof(Merchant));
+                }
+            }
+        }
+
+        /// <summary>
+        /// Outcome fields of the last operation, written by the commands: the transaction result
+        /// code, the host action code, the card technology, the cardholder verification results
+        /// and whether a receipt came.
+        /// </summary>
+        public int Result
+        {
+            get => _posRetroactiveReversal!.PosOperationResultBase.Result;
+            set
+            {
+                if (_posRetroactiveReversal!.PosOperationResultBase.Result != value)
+                {
+                    _posRetroactiveReversal.PosOperationResultBase.Result = value;
+                    OnPropertyChanged(nameof(Result));
+                }
+            }
+        }
+
+        public string? ErrorCode
+        {
+            get => _posRetroactiveReversal!.PosOperationResultBase.ErrorCode;
+            set
+            {
+                if (_posRetroactiveReversal!.PosOperationResultBase.ErrorCode != value)
+                {
+                    _posRetroactiveReversal.PosOperationResultBase.ErrorCode = value;
+                    OnPropertyChanged(nameof(ErrorCode));
+                }
+            }
+        }
+
+        public int CardEntryMode
+        {
+            get => _posRetroactiveReversal!.PosOperationResultBase.CardEntryMode;
+            set
+            {
+                if (_posRetroactiveReversal!.PosOperationResultBase.CardEntryMode != value)
+                {
+                    _posRetroactiveReversal.PosOperationResultBase.CardEntryMode = value;
+                    OnPropertyChanged(nameof(CardEntryMode));
+                }
+            }
+        }
+
+        public string? CardHolderVerificationMethod
+        {
+            get => _posRetroactiveReversal!.PosOperationResultBase.CardHolderVerificationMethod;
+            set
+            {
+                if (_posRetroactiveReversal!.PosOperationResultBase.CardHolderVerificationMethod != value)
+                {
+                    _posRetroactiveReversal.PosOperationResultBase.CardHolderVerificationMethod = value;
+                    OnPropertyChanged(nameof(CardHolderVerificationMethod));
+                }
+            }
+        }
+
+        public int ReceiptIsPresent
+        {
+            get => _posRetroactiveReversal!.PosOperationResultBase.ReceiptIsPresent;
+            set
+            {
+                if (_posRetroactiveReversal!.PosOperationResultBase.ReceiptIsPresent != value)
+                {
+                    _posRetroactiveReversal.PosOperationResultBase.ReceiptIsPresent = value;
+                    OnPropertyChanged(nameof(ReceiptIsPresent));
                 }
             }
         }

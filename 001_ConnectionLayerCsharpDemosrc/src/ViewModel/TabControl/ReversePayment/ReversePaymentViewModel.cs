@@ -1,5 +1,4 @@
 using Connection.Layer.Csharp.Demo.src.Commands.TabControl.ReversePayment;
-using Connection.Layer.Csharp.Demo.src.Manager;
 using Connection.Layer.Csharp.Demo.src.Model;
 using Connection.Layer.Csharp.Demo.src.ViewModel.HeaderBar;
 using Connection.Layer.Csharp.Lib;
@@ -14,6 +13,8 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.ReversePayment
     public class ReversePaymentViewModel : ViewModelBase
     {
         private PosPayment? _posPayment;
+        private string _addDataField47 = "";
+        private string _addDataField48 = "";
         public ReversePaymentViewModel(JalreraLibApi jalreraLib, HeaderBarViewModel hedaerBarViewModel)
         {
             ReversePayment = new ReversePaymentCommand(this, hedaerBarViewModel, jalreraLib);
@@ -80,6 +81,105 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.ReversePayment
                 {
                     _posPayment.PosOperationResultBase.Merchant = value;
                     OnPropertyChanged(nameof(Merchant));
+                }
+            }
+        }
+
+        /// <summary>
+        /// Additional data fields 47 and 48 sent by the reversal with fields.
+        /// </summary>
+        public string AddDataField47
+        {
+            get => _addDataField47;
+            set
+            {
+                if (_addDataField47 != value)
+                {
+                    _addDataField47 = value;
+                    OnPropertyChanged(nameof(AddDataField47));
+                }
+            }
+        }
+
+        public string AddDataField48
+        {
+            get => _addDataField48;
+            set
+            {
+                if (_addDataField48 != value)
+                {
+                    _addDataField48 = value;
+                    OnPropertyChanged(nameof(AddDataField48));
+                }
+            }
+        }
+
+        /// <summary>
+        /// Outcome fields of the last operation, written by the commands: the transaction result
+        /// code, the host action code, the card technology, the cardholder verification results
+        /// and whether a receipt came.
+        /// </summary>
+        public int Result
+        {
+            get => _posPayment!.PosOperationResultBase.Result;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.Result != value)
+                {
+                    _posPayment.PosOperationResultBase.Result = value;
+                    OnPropertyChanged(nameof(Result));
+                }
+            }
+        }
+
+        public string? ErrorCode
+        {
+            get => _posPayment!.PosOperationResultBase.ErrorCode;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.ErrorCode != value)
+                {
+                    _posPayment.PosOperationResultBase.ErrorCode = value;
+                    OnPropertyChanged(nameof(ErrorCode));
+                }
+            }
+        }
+
+        public int CardEntryMode
+        {
+            get => _posPayment!.PosOperationResultBase.CardEntryMode;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.CardEntryMode != value)
+                {
+                    _posPayment.PosOperationResultBase.CardEntryMode = value;
+                    OnPropertyChanged(nameof(CardEntryMode));
+                }
+            }
+        }
+
+        public string? CardHolderVerificationMethod
+        {
+            get => _posPayment!.PosOperationResultBase.CardHolderVerificationMethod;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.CardHolderVerificationMethod != value)
+                {
+                    _posPayment.PosOperationResultBase.CardHolderVerificationMethod = value;
+                    OnPropertyChanged(nameof(CardHolderVerificationMethod));
+                }
+            }
+        }
+
+        public int ReceiptIsPresent
+        {
+            get => _posPayment!.PosOperationResultBase.ReceiptIsPresent;
+            set
+            {
+                if (_posPayment!.PosOperationResultBase.ReceiptIsPresent != value)
+                {
+                    _posPayment.PosOperationResultBase.ReceiptIsPresent = value;
+                    OnPropertyChanged(nameof(ReceiptIsPresent));
                 }
             }
         }

@@ -1,0 +1,22 @@
+using Connection.Layer.Csharp.Demo.src.ViewModel.HeaderBar;
+using Connection.Layer.Csharp.Lib;
+
+namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl
+{
+    /// <summary>
+    /// Base of the tab commands that run synchronously: they call the library and show the
+    /// outcome in the header bar.
+    /// </summary>
+    public abstract class TabControlCommonCommand : CommandBase
+    {
+        protected TabControlCommonCommand(HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib)
+        {
+            HeaderBar = headerBarViewModel;
+            JalreraLib = jalreraLib;
+        }
+
+        protected HeaderBarViewModel HeaderBar { get; }
+
+        protected JalreraLibApi JalreraLib { get; }
+    }
+}
