@@ -14,12 +14,15 @@ namespace PaymentTerminalTest
         /// <summary>Starts the adapter and connects the given device; returns when it is connected.</summary>
         public static void connect(GatewayClient client, int device)
         {
-            client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_STARTUP);
             if (client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_ISSTARTEDUP) == 0)
             {
+                client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_STARTUP);
                 client.waitEvent(MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_STARTED);
             }
             client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_DISCONNECT);
+            while (client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETEVENT) != (int)MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_NONE)
+            {
+            }
             ConnectCommand.ConnectCommandStruct connect = new ConnectCommand.ConnectCommandStruct();
             connect.commandBase = GatewayClient.header(CommandType.MOBILEPOSADAPERCOMMANDTYPE_CONNECT);
             connect.deviceType = device;
@@ -70,8 +73,7 @@ namespace PaymentTerminalTest
                 Assert.IsNull(client.send(GatewayClient.toBytes(GatewayClient.header((CommandType)999)), 8, 1000));
                 // shorter than a header
                 Assert.IsNull(client.send(new byte[] { 10 }, 8, 1000));
-                client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_STARTUP);
-                Assert.IsTrue(client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETEVENT) >= 0);
+                Assert.AreEqual(1, client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_ISSTARTEDUP));
             }
         }
 

@@ -579,7 +579,8 @@ namespace MPos.ConnectionLayer
             return new Runnable(() =>
             {
                 logger.info("starting background set user Id ");
-                posPlugin.setUserID(userId);
+                // Before the first connection there is no plugin to take the user id.
+                posPlugin?.setUserID(userId);
                 logger.info("ending background set user Id");
             });
         }
@@ -589,8 +590,12 @@ namespace MPos.ConnectionLayer
             return new Runnable(() =>
             {
                 logger.info("starting card interaction");
-                cardInteractionResult = posPlugin.CardInteraction(cardInteractionRequest);
+                CardInteractionResultExt result = posPlugin.CardInteraction(cardInteractionRequest);
                 logger.info("posPlugin.CardInteraction(cardInteractionRequest) exit");
+                // A cancel (ATZC) answers nothing: the interaction it cancels completes instead.
+                if (result == null)
+                    return;
+                cardInteractionResult = result;
                 mainThreadHandler.post(notifyOperationCompletedToMainThread);
                 logger.info("ending card interaction");
             });

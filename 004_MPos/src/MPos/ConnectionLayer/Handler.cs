@@ -83,9 +83,10 @@ namespace MPos.ConnectionLayer
                     lock (postLock)
                     {
                         logger.trace("wait dequeue runnable");
-                        // An item enqueued before the first Wait, with its pulse already spent,
-                        // stays in the queue until some later pulse arrives.
-                        Monitor.Wait(postLock);//Monitor.Wait release the lock and pending until receive a notifify
+                        // An item enqueued while the loop was not waiting has its pulse already
+                        // spent: it is run without waiting for another one.
+                        if (runnableQueue.Count == 0)
+                            Monitor.Wait(postLock);//Monitor.Wait release the lock and pending until receive a notifify
                         while (runnableQueue.Count > 0)
                         {
                             logger.trace("dequeue runnable");

@@ -82,9 +82,7 @@ namespace MPos.ConnectionLayer.Plugin
 			}
 			catch (Exception )
 			{
-				// A missing field returns 0, not defaultValue. Only an empty or unparsable value
-				// falls back to the default.
-				return 0;
+				return defaultValue;
 			}
 			if (string.IsNullOrEmpty(fieldStringValue))
 			{
