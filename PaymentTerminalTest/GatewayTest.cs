@@ -28,6 +28,8 @@ namespace PaymentTerminalTest
             connect.deviceType = device;
             Assert.AreEqual(1, client.callForInt(connect));
             client.waitEvent(MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_POSCONNECTION);
+            // the status poll turns it operative within a second
+            client.waitEvent(MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_STATUSCHANGED);
         }
 
         public static PaymentCommand.PaymentCommandStruct payment(int amount, string transactionId)
