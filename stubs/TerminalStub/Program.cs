@@ -20,7 +20,8 @@
 //   ..77 an unsolicited copy of the receipt (service operation receipt) follows the operation
 // Other results come from state: an unknown TID, a reversal with nothing to reverse, an integrative
 // or closing pre-authorization with an unknown code, a filter allowing no card technology give
-// result 03; a closing above the authorized total gives 05.
+// result 03; a closing above the authorized total gives 05. A user id (9F8610) in the request is
+// printed on the transaction and DLL receipts as "OPERATOR <id>".
 // Offline payments (filter with 0x0040 and without 0x0080, i.e. onlineFlag false) are "to notify":
 // the next close session reports not congruent totals. A card interaction with no reader option
 // and no APDU waits huntingTime seconds for a card (ATZC or 0030 cancels it).

@@ -58,7 +58,7 @@ namespace TerminalStub
         /// <summary>One financial operation of the journal, as answered.</summary>
         private class Txn
         {
-            public string kind, tid, trx = "", approval = "", preauthCode = "", extTrxId = "";
+            public string kind, tid, trx = "", approval = "", preauthCode = "", extTrxId = "", user = "";
             public int type, result, stan, optype;
             public long amount, cashback, authorized;
             public DateTime time;
@@ -373,7 +373,7 @@ namespace TerminalStub
 
         private Txn newTxn(string kind, int type, Tlv req)
         {
-            Txn t = new Txn { kind = kind, type = type, tid = tidOf(req), trx = req.text("9F8617"), amount = req.number("9F02", -1) };
+            Txn t = new Txn { kind = kind, type = type, tid = tidOf(req), trx = req.text("9F8617"), amount = req.number("9F02", -1), user = req.text("9F8610") };
             t.f47 = req.bytes("BF8604");
             t.f48 = req.bytes("BF8607");
             return t;
@@ -558,6 +558,7 @@ namespace TerminalStub
                 : t.kind == "PREAUTH_INT" ? "INTEGRATIVE PRE-AUTH" : t.kind == "PREAUTH_CLOSE" ? "PRE-AUTH CLOSING" : "REVERSAL";
             Receipt r = new Receipt().title(title).center("STAND-IN MERCHANT").pair("TID " + t.tid, "STAN " + t.stan.ToString("D6"))
                 .pair("DATE " + t.time.ToString("dd/MM/yy"), t.time.ToString("HH:mm:ss"));
+            if (t.user.Length > 0) r.line("OPERATOR " + t.user);
             if (t.card != null)
             {
                 string tech = (t.card.tech & 0x2000) != 0 ? "CONTACTLESS" : (t.card.tech & 0x4000) != 0 ? "CHIP" : "STRIPE";
@@ -686,7 +687,10 @@ namespace TerminalStub
             finish(0x8004, b.add("9F8613", r.toArray()), note, r, tid);
         }
 
-        /// <summary>Puts the TID in the slot 9F811F names (else its own or the first free one); the 0017 then lists it.</summary>
+        /// <summary>
+        /// Puts the TID in the slot 9F811F names (else its own or the first free one); the 0017 then
+        /// lists it. The acquirer list (9F8661) has one record a line (0A): name;id packed;TID.
+        /// </summary>
         private void dll(Tlv req)
         {
             string tid = req.hex("9F8201"), gt = req.hex("DF11");
@@ -712,11 +716,19 @@ namespace TerminalStub
             Receipt r = new Receipt().title("PARAMETER DOWNLOAD").pair("TID " + tid, "STAN " + stan.ToString("D6"))
                 .pair("DATE " + now.ToString("dd/MM/yy"), now.ToString("HH:mm:ss")).pair("GT SLOT " + slot, "GT ID " + gt)
                 .line("HOST " + ip + ":" + portText).line(conn.hex("DF2A") == "050609" ? "CONNECTION SSL" : "CONNECTION TCP");
+            if (req.text("9F8610").Length > 0) r.line("OPERATOR " + req.text("9F8610"));
             if (result == 0) r.line(ACQUIRER_NAME[0]).line(ACQUIRER_NAME[1]);
             r.title(result == 0 ? "DOWNLOAD OK" : outcome(result));
+            MemoryStream acquirers = new MemoryStream();
+            for (int a = 0; a < 2; a++)
+            {
+                acquirers.Write(Encoding.ASCII.GetBytes((a > 0 ? "\n" : "") + ACQUIRER_NAME[a] + ";"));
+                acquirers.Write(Hex.decode(ACQUIRER_ID[a]));
+                acquirers.Write(Encoding.ASCII.GetBytes(";" + tid));
+            }
             Body b = new Body();
             if (tid.Length == 8) b.h("9F8201", tid);
-            b.h("9F8611", result.ToString("X2")).h("9F8660", result.ToString("X2")).h("9F8661", ACQUIRER_ID[0] + ACQUIRER_ID[1])
+            b.h("9F8611", result.ToString("X2")).h("9F8660", result.ToString("X2")).add("9F8661", acquirers.ToArray())
                 .h("9F8662", "01").i("9F8623", req.integer("9F8623", 1), 1).h("9A", now.ToString("yyMMdd"))
                 .h("9F21", now.ToString("HHmmss")).n("9F41", stan, 6).add("9F8613", r.toArray());
             finish(0x8003, b, "TID " + tid + " slot " + slot + " host " + ip + ":" + portText + " flags " + req.hex("9F8612")
@@ -771,13 +783,14 @@ namespace TerminalStub
             else if (apdu.Length > 0) cardResult(cmd, 0, icc != 0 ? 'I' : ' ', apdu, null);
             else if (mag != 0 || icc != 0 || ctls != 0) cardResult(cmd, 0, icc != 0 ? 'I' : ctls != 0 ? 'C' : 'M', null, null);
             else if (hunting > 0)
-                hold(0x8022, "card interaction " + cmd, (int)hunting, () => cardResult(cmd, 5, ' ', null, null), () => cardResult(cmd, 5, ' ', null, cmd));
+                hold(0x8022, "card interaction " + cmd, (int)hunting, () => cardResult(cmd, 5, ' ', null, null), () => cardResult(cmd, 5, ' ', null, "1"));
             else cardResult(cmd, 5, ' ', null, null);
         }
 
         /// <summary>
         /// The 8022 answer. A card 'I' chip, 'C' contactless, 'M' stripe or ' ' none; the APDU
-        /// responses go as text (45) and as bytes (47, which the host shows in hex).
+        /// responses go as text (45) and as bytes (47, which the host shows in hex); a cancelled
+        /// interaction has 46 = "1" (the host keeps two characters of it).
         /// </summary>
         private void cardResult(string cmd, int result, char card, string apdu, string cancelled)
         {

@@ -3260,7 +3260,7 @@ namespace MPos.ConnectionLayer
 					// storageOffset is the offset of the next block. It is sent in each 0x14
 					// message before being advanced, so the first block goes out with offset 0.
 					storageOffset += bytesRead;
-					swUpdateInfo.setSendsize(bytesRead);
+					swUpdateInfo.setSendsize((int)storageOffset);
 				}
 			}
 			catch (Exception e)

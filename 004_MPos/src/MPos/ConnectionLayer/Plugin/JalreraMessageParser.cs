@@ -206,6 +206,7 @@ namespace MPos.ConnectionLayer.Plugin
                     parseStatusMessageResultBody(jalreraMessage);
                     break;
                 
+                case 0x801F:
                 case 0x8033:
                     parseSendFileResponse(jalreraMessage);
                     break;
