@@ -20,6 +20,13 @@ namespace PaymentTerminalTest
                 client.waitEvent(MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_STARTED);
             }
             client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_DISCONNECT);
+            // the connection keeper lets the device go within its 5 s sleep: a connect before that
+            // finds it still running, and it stays running beside the next one
+            while (client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETCURRENTPOS) != -1
+                || client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETPOSSTATUS) != (int)PosStatusCode.POS_STATUS_DISCONNECTED)
+            {
+                System.Threading.Thread.Sleep(100);
+            }
             while (client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETEVENT) != (int)MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_NONE)
             {
             }

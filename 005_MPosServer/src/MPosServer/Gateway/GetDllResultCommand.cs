@@ -61,7 +61,7 @@ namespace MPosServer.Gateway
             // The acquirer text is split on the hex text of separators; with
             // StringSplitOptions.None empty pieces are kept, so field positions stay aligned.
             String[] split =  { "3B","0A"};
-            String[] acquirerList = dllResult.getAcquirer().Split(split, StringSplitOptions.None);
+            String[] acquirerList = dllResult.getAcquirer() == null ? new String[0] : dllResult.getAcquirer().Split(split, StringSplitOptions.None);
             dllResultStruct.acquirerList = "";
             for (int i = 0; i < acquirerList.Length; i++)
             {

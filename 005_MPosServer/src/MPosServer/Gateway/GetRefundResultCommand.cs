@@ -118,33 +118,7 @@ namespace MPosServer.Gateway
             refundResultStruct.posMessage = result.getPosMessage();
             refundResultStruct.technologyType = (int)result.getTechnologyTypeCode();
 
-            refundResultStruct.receiptExtendedDataStruct = new ReceiptExtendedDataStruct();
-            refundResultStruct.receiptExtendedDataStruct.ticketNumberEcho = result.getReceiptExtendedData().getTicketNumberEcho();
-            refundResultStruct.receiptExtendedDataStruct.warnCardIn = result.getReceiptExtendedData().getWarnCardIn();
-            refundResultStruct.receiptExtendedDataStruct.transactionIdentifier = result.getReceiptExtendedData().getTransactionIdentifier();
-            refundResultStruct.receiptExtendedDataStruct.aid = result.getReceiptExtendedData().getAid();
-            refundResultStruct.receiptExtendedDataStruct.tvr = result.getReceiptExtendedData().getTvr();
-            refundResultStruct.receiptExtendedDataStruct.ac = result.getReceiptExtendedData().getAc();
-            refundResultStruct.receiptExtendedDataStruct.iad = result.getReceiptExtendedData().getIad();
-            refundResultStruct.receiptExtendedDataStruct.arc = result.getReceiptExtendedData().getArc();
-            refundResultStruct.receiptExtendedDataStruct.appl_label = result.getReceiptExtendedData().getAppl_label();
-            refundResultStruct.receiptExtendedDataStruct.atc = result.getReceiptExtendedData().getAtc();
-            refundResultStruct.receiptExtendedDataStruct.tcc = result.getReceiptExtendedData().getTcc();
-            refundResultStruct.receiptExtendedDataStruct.tt = result.getReceiptExtendedData().getTt();
-            refundResultStruct.receiptExtendedDataStruct.trCC = result.getReceiptExtendedData().getTrCC();
-            refundResultStruct.receiptExtendedDataStruct.un = result.getReceiptExtendedData().getUn();
-            refundResultStruct.receiptExtendedDataStruct.tsi = result.getReceiptExtendedData().getTsi();
-            refundResultStruct.receiptExtendedDataStruct.tac = result.getReceiptExtendedData().getTac();
-            refundResultStruct.receiptExtendedDataStruct.cvmr = result.getReceiptExtendedData().getCvmr();
-            refundResultStruct.receiptExtendedDataStruct.auc = result.getReceiptExtendedData().getAuc();
-            refundResultStruct.receiptExtendedDataStruct.aip = result.getReceiptExtendedData().getAip();
-            refundResultStruct.receiptExtendedDataStruct.iac = result.getReceiptExtendedData().getIac();
-            refundResultStruct.receiptExtendedDataStruct.cid = result.getReceiptExtendedData().getCid();
-            refundResultStruct.receiptExtendedDataStruct.ops = result.getReceiptExtendedData().getOps();
-            refundResultStruct.receiptExtendedDataStruct.applPN = result.getReceiptExtendedData().getApplPN();
-            refundResultStruct.receiptExtendedDataStruct.ctq = result.getReceiptExtendedData().getCtq();
-            refundResultStruct.receiptExtendedDataStruct.aid_l16 = result.getReceiptExtendedData().getAid_l16();
-            
+            ReceiptExtendedDataStructBuilder.buildReceiptExtendedData(ref refundResultStruct.receiptExtendedDataStruct, result.getReceiptExtendedData());
 
             return getBytes(refundResultStruct);
         }
