@@ -9,9 +9,10 @@
  *
  * The gateway address is read from the environment on every connection:
  *   MPOS_GATEWAY_HOST (default 127.0.0.1) and MPOS_GATEWAY_PORT (default 10000).
- * One connection is kept open and shared by all calls, one request at a time. The gateway takes
- * one TCP read as one command, so each request goes out in one write and the next one only after
- * the whole reply has been read.
+ * Each request opens its own connection, goes out in one write (the gateway takes one TCP read
+ * as one command), has its whole reply read, and closes it: the gateway serves one client at a
+ * time and accepts the next only after a drop, so a connection kept open would lock out its other
+ * clients.
  *
  * Functions returning a pointer return a reply buffer of the calling thread, valid until that
  * thread's next call of such a function, or NULL when the gateway could not be reached or holds
@@ -22,8 +23,6 @@
 #include <netdb.h>
 #include <netinet/in.h>
 #include <netinet/tcp.h>
-#include <poll.h>
-#include <pthread.h>
 #include <stdint.h>
 #include <stdlib.h>
 #include <string.h>
@@ -524,9 +523,6 @@ static __thread ReplyBuffer replyBuffer;
 
 /* ---------------------------------------------------------------- gateway link */
 
-static pthread_mutex_t gatewayLock = PTHREAD_MUTEX_INITIALIZER;
-static int gatewaySocket = -1;
-
 static const char *setting(const char *name, const char *defaultValue)
 {
     const char *value = getenv(name);
@@ -574,28 +570,12 @@ static int gatewayConnect(void)
     return fd;
 }
 
-static void gatewayClose(void)
-{
-    if (gatewaySocket >= 0)
-    {
-        close(gatewaySocket);
-        gatewaySocket = -1;
-    }
-}
-
-/* Between exchanges nothing may arrive: a readable idle socket was closed by the gateway. */
-static int gatewayIsStale(void)
-{
-    struct pollfd idle = { gatewaySocket, POLLIN, 0 };
-    return poll(&idle, 1, 0) != 0;
-}
-
-static int sendAll(const void *data, size_t size)
+static int sendAll(int fd, const void *data, size_t size)
 {
     const char *next = data;
     while (size > 0)
     {
-        ssize_t sent = send(gatewaySocket, next, size, MSG_NOSIGNAL);
+        ssize_t sent = send(fd, next, size, MSG_NOSIGNAL);
         if (sent < 0 && errno == EINTR)
         {
             continue;
@@ -610,12 +590,12 @@ static int sendAll(const void *data, size_t size)
     return 0;
 }
 
-static int receiveAll(void *data, size_t size)
+static int receiveAll(int fd, void *data, size_t size)
 {
     char *next = data;
     while (size > 0)
     {
-        ssize_t received = recv(gatewaySocket, next, size, 0);
+        ssize_t received = recv(fd, next, size, 0);
         if (received < 0 && errno == EINTR)
         {
             continue;
@@ -659,43 +639,36 @@ static size_t transactionResultSize(int32_t operationType)
  * Sends one request and reads its whole reply into reply, zero-filled first. replySize is the
  * reply's size; for GETTRANSACTIONRESULT it is the room available and the size is taken from
  * the operation type at offset 4. Returns 0, or -1 when the gateway could not be reached or
- * broke off, in which case the connection is dropped and the next call opens a new one.
+ * broke off.
  */
 static int gatewayRequest(const void *request, size_t requestSize, void *reply, size_t replySize)
 {
     int result = -1;
     size_t head = 2 * sizeof(int32_t);
+    int fd;
 
     memset(reply, 0, replySize);
-    pthread_mutex_lock(&gatewayLock);
-    if (gatewaySocket >= 0 && gatewayIsStale())
+    fd = gatewayConnect();
+    if (fd < 0)
     {
-        gatewayClose();
+        return result;
     }
-    if (gatewaySocket < 0)
-    {
-        gatewaySocket = gatewayConnect();
-    }
-    if (gatewaySocket >= 0 && sendAll(request, requestSize) == 0)
+    if (sendAll(fd, request, requestSize) == 0)
     {
         if (((const CommandStruct *)request)->type == MOBILEPOSADAPERCOMMANDTYPE_GETTRANSACTIONRESULT)
         {
-            if (receiveAll(reply, head) == 0)
+            if (receiveAll(fd, reply, head) == 0)
             {
                 size_t size = transactionResultSize(((const TransactionResultStruct *)reply)->operationType);
-                result = receiveAll((char *)reply + head, (size < replySize ? size : replySize) - head);
+                result = receiveAll(fd, (char *)reply + head, (size < replySize ? size : replySize) - head);
             }
         }
         else
         {
-            result = receiveAll(reply, replySize);
+            result = receiveAll(fd, reply, replySize);
         }
     }
-    if (result != 0)
-    {
-        gatewayClose();
-    }
-    pthread_mutex_unlock(&gatewayLock);
+    close(fd);
     return result;
 }
 

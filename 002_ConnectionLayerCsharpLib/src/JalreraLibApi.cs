@@ -97,9 +97,10 @@ namespace Connection.Layer.Csharp.Lib
         {
             JalreraCLibInterop.MobilePosAdapter_connectPos(deviceIdentifier);
 
-            // Connect and Disconnect both complete on STATUSCHANGED, so either one is satisfied by
-            // whatever status change the adapter reports.
-            if (!await CheckEvent(MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_STATUSCHANGED, true))
+            // Connect completes on POSCONNECTION: the status change that startup reports would
+            // satisfy a wait for STATUSCHANGED before the terminal is connected. Disconnect
+            // completes on whatever status change the adapter reports.
+            if (!await CheckEvent(MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_POSCONNECTION, true))
             {
                 return false;
             }
