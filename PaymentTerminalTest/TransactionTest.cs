@@ -387,7 +387,6 @@ namespace PaymentTerminalTest
             user.commandBase = GatewayClient.header(CommandType.MOBILEPOSADAPERCOMMANDTYPE_SETUSERID);
             user.userId = "OP-DLL";
             client.call<SetUserIdCommand.SetUserIdStruct>(user);
-            Thread.Sleep(200);
             GetDllResultCommand.DllResultStruct loaded = result<GetDllResultCommand.DllResultStruct>(dll("30005678", 1, "10.1.2.3", 7001), MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_DLLCOMPLETED);
             user.userId = "";
             client.call<SetUserIdCommand.SetUserIdStruct>(user);

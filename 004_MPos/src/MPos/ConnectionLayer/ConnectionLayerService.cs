@@ -871,7 +871,8 @@ namespace MPos.ConnectionLayer
 
         public void setUserId(string userId)
         {
-            backgroundExecution(doBackgroundSetUserId(userId));
+            // Run at once, so that the operation asked next already carries the user id.
+            doBackgroundSetUserId(userId).run();
         }
 
         public void cardInteraction(CardInteractionRequest cardInteractionRequest, Runnable notifyCardInteractionCompletedToMainThread)
