@@ -698,10 +698,20 @@ static int32_t requestInt(int32_t type)
     return response.result;
 }
 
+/* For the commands that carry only a header and answer with a struct of the given size. */
+static void *requestReply(int32_t type, size_t replySize)
+{
+    CommandStruct request = { type };
+    if (gatewayRequest(&request, sizeof request, &replyBuffer, replySize) != 0)
+    {
+        return NULL;
+    }
+    return &replyBuffer;
+}
+
 static void *transactionResult(int32_t operationType)
 {
-    CommandStruct request = { MOBILEPOSADAPERCOMMANDTYPE_GETTRANSACTIONRESULT };
-    if (gatewayRequest(&request, sizeof request, &replyBuffer, sizeof replyBuffer) != 0
+    if (requestReply(MOBILEPOSADAPERCOMMANDTYPE_GETTRANSACTIONRESULT, sizeof replyBuffer) == NULL
         || replyBuffer.transaction.operationType != operationType)
     {
         return NULL;
@@ -1048,12 +1058,7 @@ EXPORT void MobilePosAdapter_showPosMenu(void)
 
 EXPORT void *MobilePosAdapter_getLastTransactionResult(void)
 {
-    CommandStruct request = { MOBILEPOSADAPERCOMMANDTYPE_GETLASTTRANSACTIONRESULT };
-    if (gatewayRequest(&request, sizeof request, &replyBuffer.transaction, sizeof replyBuffer.transaction) != 0)
-    {
-        return NULL;
-    }
-    return &replyBuffer;
+    return requestReply(MOBILEPOSADAPERCOMMANDTYPE_GETLASTTRANSACTIONRESULT, sizeof replyBuffer.transaction);
 }
 
 EXPORT void MobilePosAdapter_dataAcquisition(const DataAcquisitionRequest *dataAcquisitionRequest)
@@ -1071,12 +1076,7 @@ EXPORT void MobilePosAdapter_dataAcquisition(const DataAcquisitionRequest *dataA
 
 EXPORT void *MobilePosAdapter_getDataAcquisitionResult(void)
 {
-    CommandStruct request = { MOBILEPOSADAPERCOMMANDTYPE_DATA_ACQUISITION_RESULT };
-    if (gatewayRequest(&request, sizeof request, &replyBuffer.dataAcquisition, sizeof replyBuffer.dataAcquisition) != 0)
-    {
-        return NULL;
-    }
-    return &replyBuffer;
+    return requestReply(MOBILEPOSADAPERCOMMANDTYPE_DATA_ACQUISITION_RESULT, sizeof replyBuffer.dataAcquisition);
 }
 
 EXPORT void MobilePosAdapter_cardInteractionRequest(const CardInteractionRequest *cardInteractionRequest)
@@ -1094,10 +1094,5 @@ EXPORT void MobilePosAdapter_cardInteractionRequest(const CardInteractionRequest
 
 EXPORT void *MobilePosAdapter_getCardInteractionResult(void)
 {
-    CommandStruct request = { MOBILEPOSADAPERCOMMANDTYPE_CARD_INTERACTION_RESULT };
-    if (gatewayRequest(&request, sizeof request, &replyBuffer.cardInteraction, sizeof replyBuffer.cardInteraction) != 0)
-    {
-        return NULL;
-    }
-    return &replyBuffer;
+    return requestReply(MOBILEPOSADAPERCOMMANDTYPE_CARD_INTERACTION_RESULT, sizeof replyBuffer.cardInteraction);
 }
