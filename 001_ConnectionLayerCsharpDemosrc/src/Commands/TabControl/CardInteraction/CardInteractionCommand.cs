@@ -54,6 +54,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.CardInteraction
                     _cardInteractionViewModel.IccCardType = cardInteractionResult.iccCardType;
                     _cardInteractionViewModel.ClessCardType = cardInteractionResult.clessCardType;
                     _cardInteractionViewModel.Response = cardInteractionResult.response;
+                    _cardInteractionViewModel.ResponseHex = cardInteractionResult.response;
+                    _cardInteractionViewModel.ResponseAscii = System.Text.Encoding.ASCII.GetString(Convert.FromHexString(cardInteractionResult.response));
                 }
             }
         }

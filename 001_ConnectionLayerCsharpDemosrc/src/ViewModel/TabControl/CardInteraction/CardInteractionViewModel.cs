@@ -21,6 +21,7 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.CardInteraction
         public CardInteractionViewModel(JalreraLibApi jalreraLib, HeaderBarViewModel headerBarViewModel)
         {
             CardInteraction = new CardInteractionCommand(this, headerBarViewModel, jalreraLib);
+            ConvertToAscii = new ConvertToAsciiCommand(this, headerBarViewModel, jalreraLib);
             // Getters reach into InteractionRequest and InteractionResponse, so this relies on
             // PosInteraction creating both.
             _posInteraction = new PosInteraction();
@@ -290,5 +291,6 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.CardInteraction
         /// Bound to the button that runs the card exchange with the current request values.
         /// </summary>
         public ICommand CardInteraction { get; }
+        public ICommand ConvertToAscii { get; }
     }
 }
