@@ -239,6 +239,9 @@ namespace PaymentTerminalTest
             }
 
             Assert.IsTrue(await api.CloseSession());
+            TransactionResult last = api.GetLastTransaction();
+            Assert.AreEqual((int)OperationType.OPERATION_TYPE_CLOSESESSION, last.operationType);
+            Assert.AreEqual((int)TransactionResultCode.RESULT_TRANSACTION_PERFORMED, last.transactionResult);
             TotalResult[] closed = await totals(api);
             Assert.AreEqual(0, closed[0].Acquirer[acquirer].CreditRefundsNumber);
             Assert.AreEqual(after[1].Acquirer[acquirer].CreditRefundsTotals, closed[1].Acquirer[acquirer].CreditRefundsTotals);

@@ -374,6 +374,7 @@ namespace PaymentTerminalTest
             pay(2700, "TX-OFFLINE", "", 0, 0);
             GetCloseSessionResultCommand.CloseSessionResultStruct closed = closeSession();
             Assert.AreEqual((int)OperationType.OPERATION_TYPE_CLOSESESSION, closed.transactionResultBase.operationType);
+            Assert.AreEqual((int)TransactionResultCode.RESULT_TRANSACTION_PERFORMED, closed.transactionResultBase.transactionResult);
             Assert.AreEqual((int)CloseSessionResultCode.CLOSE_SESSION_RESULT_SUCCESS_NOT_CONGRUENT_TOTALS, closed.result);
             Assert.AreEqual("2700", closed.localTotals);
             Assert.AreEqual("0", closed.remoteTotals);

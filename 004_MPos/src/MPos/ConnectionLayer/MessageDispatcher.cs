@@ -1300,6 +1300,7 @@ namespace MPos.ConnectionLayer
 		{
 			CloseSessionResult closeSessionResult = new CloseSessionResult();
 			
+			closeSessionResult.setTransactionResult(transactionResultCode);
 			closeSessionResult.setResult(closeSessionResultCode);
 			closeSessionResult.setRemoteTotals("000000");
 			
@@ -1310,6 +1311,7 @@ namespace MPos.ConnectionLayer
 		{
 			CloseSessionResult closeSessionResult = new CloseSessionResult();
 			
+			closeSessionResult.setTransactionResult(transactionResultCode);
 			closeSessionResult.setLocalTotals(operationResponseMessage.getStringFieldValue("totalsLocal"));
 			closeSessionResult.setRemoteTotals(operationResponseMessage.getStringFieldValue("totalsRemote"));
 			closeSessionResult.setResult(closeSessionResultCode);
