@@ -1,6 +1,6 @@
 // TerminalStub: a stand-in for the payment terminal, for running and testing the connection layer
 // (MessageDispatcher over EthernetStreamServer) on a machine that has no terminal. It speaks the
-// terminal link described in shared/terminal-protocol.md and answers each request from the request
+// terminal link as the connection layer's MessageDispatcher speaks it and answers each request from the request
 // itself and from its own state (journal of operations, STAN, TIDs, Wi-Fi, files); nothing is canned.
 //
 // Start:  dotnet run --project stubs/TerminalStub -- PORT [SERIAL] [TID[,TID...]] [SWVERSION] [options]
