@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Net.Sockets;
 using System.Threading;
 using Microsoft.VisualStudio.TestTools.UnitTesting;
@@ -190,6 +191,31 @@ namespace PaymentTerminalTest
                 Assert.AreEqual(fci, result.response);
                 Assert.AreEqual(fci, client.call<GetCardInteractionResultAsciiCommand.GetCardInteractionResultAsciiCommandResponse>(
                     CommandType.MOBILEPOSADAPERCOMMANDTYPE_CARD_INTERACTION_RESULT_ASCII).responseAscii);
+
+                // a stripe read while card logging is suppressed: the tracks reach the client, and
+                // no log line, debug ones included, holds them
+                NLog.Targets.MemoryTarget log = new NLog.Targets.MemoryTarget("cardLog") { Layout = "${message}" };
+                NLog.LogManager.Configuration.AddRuleForAllLevels(log);
+                NLog.LogManager.ReconfigExistingLoggers();
+                MobilePosAdapter.StaticStatus.noLogCardIntercation = true;
+                try
+                {
+                    CardInteractionCommand.CardInteractionCommandStruct stripe = cardInteraction(CardCommand.CARD_DETECT, "", 0, 0);
+                    stripe.magOptions = 1;
+                    Assert.AreEqual(1, client.callForInt(stripe));
+                    client.waitEvent(MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_CARDINTERACTIONCOMPLETED);
+                    result = client.call<GetCardInteractionResultCommand.GetCardInterctionResultCommandResponse>(CommandType.MOBILEPOSADAPERCOMMANDTYPE_CARD_INTERACTION_RESULT);
+                    Assert.AreEqual(result.track2Lenght, result.track2Data.Length);
+                    string pan = result.track2Data.Split('=')[0];
+                    Assert.IsTrue(log.Logs.Count > 0);
+                    Assert.IsFalse(log.Logs.Any(line => line.Contains(pan)), string.Join("\n", log.Logs.Where(line => line.Contains(pan))));
+                }
+                finally
+                {
+                    MobilePosAdapter.StaticStatus.noLogCardIntercation = false;
+                    NLog.LogManager.Configuration.RemoveTarget("cardLog");
+                    NLog.LogManager.ReconfigExistingLoggers();
+                }
             }
         }
 
@@ -346,6 +372,18 @@ namespace PaymentTerminalTest
                 GatewayTest.connect(client, 1);
                 string missing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() + ".zip");
                 Assert.AreEqual((int)PosSoftwareUpdateResultCode.POS_SOFTWARE_UPDATE_RESULT_FAILED, softwareUpdateResult(client, localUpdate(missing)));
+
+                // an empty kit: the terminal refuses it, and the kit is no longer held open
+                string empty = tempFile(0);
+                try
+                {
+                    Assert.AreEqual((int)PosSoftwareUpdateResultCode.POS_SOFTWARE_UPDATE_RESULT_FAILED, softwareUpdateResult(client, localUpdate(empty)));
+                    File.Open(empty, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose();
+                }
+                finally
+                {
+                    File.Delete(empty);
+                }
             }
         }
 

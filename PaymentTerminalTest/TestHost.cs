@@ -28,7 +28,7 @@ namespace PaymentTerminalTest
         public static GetCardInteractionResultCommand.GetCardInterctionResultCommandResponse firstCardInteractionResult;
         public static int firstCurrentPos;
 
-        public static void startTerminal(string serial, string tid, string softwareVersion)
+        public static void startTerminal(string serial, string tid, string softwareVersion, params string[] options)
         {
             ProcessStartInfo start = new ProcessStartInfo("dotnet");
             start.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "TerminalStub.dll"));
@@ -36,6 +36,7 @@ namespace PaymentTerminalTest
             start.ArgumentList.Add(serial);
             start.ArgumentList.Add(tid);
             start.ArgumentList.Add(softwareVersion);
+            foreach (string option in options) start.ArgumentList.Add(option);
             start.RedirectStandardInput = true;
             start.RedirectStandardOutput = true;
             terminal = Process.Start(start);

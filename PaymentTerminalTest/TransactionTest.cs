@@ -450,6 +450,19 @@ namespace PaymentTerminalTest
         }
 
         [TestMethod]
+        public void aPaymentTheLayerCannotBuildLeavesTheGatewayServing()
+        {
+            // a terminal id that is no hex: the request cannot be built
+            PaymentCommand.PaymentCommandStruct request = GatewayTest.payment(1000, "TX-BAD-TID");
+            request.terminalId = "XYZ";
+            Assert.AreEqual(1, client.callForInt(request));
+            Thread.Sleep(1000);
+            Assert.AreEqual(1, client.callForInt(CommandType.MOBILEPOSADAPERCOMMANDTYPE_ISSTARTEDUP));
+            GatewayTest.connect(client, 1);
+            performed(pay(1000, "TX-AFTER").transactionResultBase, OperationType.OPERATION_TYPE_PAYMENT, "TX-AFTER", 1000);
+        }
+
+        [TestMethod]
         public void deniedPaymentAndReversalOrClosingWithNothingBeforeThem()
         {
             closeSession();

@@ -11,6 +11,7 @@
 //   SWVERSION  software version reported in 0017 (DF05); 1.0.0
 //   options    --product TS01 --release 0100 --caps 80000000 --matricola MT<serial> --gtid 000001
 //              --abilitation 0000FFFF --currency 978 --country 380 --hold 30 (seconds)
+//              --gtstatus 30[,11...] (the GT status of each TID in turn, hex; 30 operative)
 //
 // Rules callers can use (amount in cents, last two digits; payment, pre-authorization, refund,
 // reversal, retroactive reversal):
@@ -83,7 +84,7 @@ namespace TerminalStub
     {
         public const string USAGE = "usage: TerminalStub PORT [SERIAL(8 chars)] [TID(8 hex)[,TID...]] [SWVERSION] "
             + "[--product P] [--release R] [--caps HEX] [--matricola M] [--gtid N] [--abilitation HEX] "
-            + "[--currency N] [--country N] [--hold SECONDS]";
+            + "[--currency N] [--country N] [--hold SECONDS] [--gtstatus HEX[,HEX...]]";
 
         public int port;
         public string serial = "12345678";
@@ -98,6 +99,7 @@ namespace TerminalStub
         public int currency = 978;
         public int country = 380;
         public int holdSeconds = 30;
+        public List<int> gtStatus = new List<int>();
 
         public static Settings parse(string[] args)
         {
@@ -123,6 +125,7 @@ namespace TerminalStub
                     case "--currency": s.currency = int.Parse(value); break;
                     case "--country": s.country = int.Parse(value); break;
                     case "--hold": s.holdSeconds = int.Parse(value); break;
+                    case "--gtstatus": s.gtStatus = new List<string>(value.Split(',')).ConvertAll(v => Convert.ToInt32(v, 16)); break;
                     default: throw new ArgumentException("unknown option " + args[i - 1]);
                 }
             }

@@ -84,7 +84,7 @@ namespace TerminalStub
             {
                 gtTid[i] = settings.tids[i];
                 gtId[i] = (long.Parse(settings.gtId) + i).ToString("D6");
-                gtStatus[i] = 0x30;
+                gtStatus[i] = i < settings.gtStatus.Count ? settings.gtStatus[i] : 0x30;
             }
         }
 

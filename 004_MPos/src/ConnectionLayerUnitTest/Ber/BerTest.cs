@@ -137,6 +137,10 @@ namespace ConnectionLayerUnitTest.Ber
             BerTlv berTlv = new BerTlv();
             TlvDataObject[] compoundTlvValue = berTlv.parse(tlvData);
             CollectionAssert.AreEqual(new TlvDataObject[] { new TlvDataObject(new byte[] { 0xBF, 0x86, 0x81, 0x00 }, new TlvDataObject[] { new TlvDataObject(new byte[] { 0x9F, 0x82, 0x01 }, new byte[] { 0x00, 0x02, 0x00, 0x00 }), new TlvDataObject(new byte[] { 0x9F, 0x82, 0x02 }, new byte[] { 0x30 }) }) }, compoundTlvValue);
+            // A second parse of the same bytes is equal, so it hashes alike and a set keeps one.
+            TlvDataObject again = new BerTlv().parse((byte[])tlvData.Clone())[0];
+            Assert.AreEqual(compoundTlvValue[0].GetHashCode(), again.GetHashCode());
+            Assert.AreEqual(1, new System.Collections.Generic.HashSet<TlvDataObject> { compoundTlvValue[0], again }.Count);
         }
         #endregion
 

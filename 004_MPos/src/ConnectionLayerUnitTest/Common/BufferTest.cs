@@ -70,6 +70,7 @@ namespace ConnectionLayerUnitTest.Common {
             b.setDataBlockPointer (0);
             CollectionAssert.AreEqual (new byte[]{ 0x01, 0x02 }, b.readDataBlock (2));
         }
+        [TestMethod]
         public void testInsertDataBlockAtTheBottomOfTheBuffer() {
             CLBuffer b = new CLBuffer (new byte[]{ 0x01 });
             Assert.AreEqual (1, b.getSize ());
@@ -80,6 +81,7 @@ namespace ConnectionLayerUnitTest.Common {
             b.setDataBlockPointer (0);
             CollectionAssert.AreEqual (new byte[]{ 0x01, 0x02 }, b.readDataBlock (2));
         }
+        [TestMethod]
         public void testAppendDataBlockToTheBuffer() {
             CLBuffer b = new CLBuffer (new byte[]{ 0x01 });
             Assert.AreEqual (1, b.getSize ());
@@ -89,6 +91,7 @@ namespace ConnectionLayerUnitTest.Common {
             b.setDataBlockPointer (0);
             CollectionAssert.AreEqual (new byte[]{ 0x01, 0x02 }, b.readDataBlock (2));
         }
+        [TestMethod]
         public void testAppendEmptyDataBlockToTheBuffer() {
             CLBuffer b = new CLBuffer (new byte[]{ 0x01 });
             Assert.AreEqual (1, b.getSize ());
@@ -171,6 +174,7 @@ namespace ConnectionLayerUnitTest.Common {
             CollectionAssert.AreEqual (new byte[]{ 0x01, 0x02, 0x03 }, b.readDataBlock ());
             Assert.AreEqual (3, b.getDataBlockPointer ());
         }
+        [TestMethod]
         public void testAppendByteToTheBuffer() {
             CLBuffer b = new CLBuffer (new byte[]{ 0x01 });
             Assert.AreEqual (1, b.getSize ());
@@ -180,6 +184,7 @@ namespace ConnectionLayerUnitTest.Common {
             b.setDataBlockPointer (0);
             CollectionAssert.AreEqual (new byte[]{ 0x01, 0x02 }, b.readDataBlock (2));
         }
+        [TestMethod]
         public void testFillBuffer() {
             CLBuffer b = new CLBuffer (new byte[]{ 0x01 });
             Assert.AreEqual (1, b.getSize ());
@@ -253,6 +258,12 @@ namespace ConnectionLayerUnitTest.Common {
             Assert.AreEqual (1, b.getDataBlockPointer ());
             b.setDataBlockPointer (0);
             CollectionAssert.AreEqual (new byte[]{ 0x01 }, b.readDataBlock (1));
+            // Inserting before the end within the spare room shifts the bytes after the pointer.
+            b = new CLBuffer (new byte[]{ 0x01, 0x03 }, 1);
+            b.setDataBlockPointer (1);
+            b.insertDataBlock (new byte[]{ 0x02 });
+            Assert.AreEqual (0, b.capacity ());
+            CollectionAssert.AreEqual (new byte[]{ 0x01, 0x02, 0x03 }, b.getDataBuffer ());
         }
         [TestMethod]
         public void testInsertDataBlockContainedWithReallocation() {

@@ -306,13 +306,21 @@ namespace MPos.ConnectionLayer
 
         /// <summary>
         /// Runs the action on a thread-pool task. Because the method is async void, the caller
-        /// returns at once and cannot observe when the action finishes or whether it throws.
+        /// returns at once and cannot observe when the action finishes; an action that throws is
+        /// logged, so the exception does not end the process.
         /// </summary>
         private async void backgroundExecution(Runnable doBackgroundOperation)
         {
             await Task.Factory.StartNew(() =>
             {
-                doBackgroundOperation.run();
+                try
+                {
+                    doBackgroundOperation.run();
+                }
+                catch (Exception e)
+                {
+                    logger.error("background execution failed: " + e.Message);
+                }
             });
         }
 
@@ -445,11 +453,15 @@ namespace MPos.ConnectionLayer
         /// </summary>
         private Runnable doBackgroundConnectionKeeper()
         {
+            // The plugin and lock of this connectPos: a later connectPos makes new ones, and this
+            // keeper then ends without touching them.
+            PosPlugin keeperPlugin = posPlugin;
+            Object keeperLock = connectionLock;
             return new Runnable(() =>
             {
                 logger.info("starting connection keeper task");
 
-                while (connectionKeeperRunning == true)
+                while (connectionKeeperRunning == true && keeperLock == connectionLock)
                 {
 
 
@@ -499,9 +511,10 @@ namespace MPos.ConnectionLayer
 
                 // Runs once the loop ends. Clearing the identifier afterwards lets the status
                 // notifier go on to post stopped.
-                posPlugin.disconnectPos();
+                keeperPlugin.disconnectPos();
 
-                this.currentDeviceIdentifier = null;
+                if (keeperLock == connectionLock)
+                    this.currentDeviceIdentifier = null;
 
                 logger.info("ending connection keeper task");
 

@@ -55,11 +55,10 @@ namespace MPos.ConnectionLayer
         /// </summary>
         private void enqueue(Runnable runnable)
         {
-            lock (enqueueLock)
+            // The same lock as the dequeue side, so the queue is never touched by both at once.
+            lock (postLock)
             {
                 logger.trace("enqueue runnable");
-                // The dequeue side takes postLock, not enqueueLock, so an enqueue and a dequeue
-                // can touch the queue at the same moment.
                 runnableQueue.Enqueue(runnable);
             }
             lock (postLock)
@@ -94,7 +93,15 @@ namespace MPos.ConnectionLayer
                             if (runnable != null)
                             {
                                 logger.trace("run runnable");
-                                runnable.run();
+                                // A failing action is logged; the loop goes on with the next one.
+                                try
+                                {
+                                    runnable.run();
+                                }
+                                catch (Exception e)
+                                {
+                                    logger.error("runnable failed: " + e.Message);
+                                }
                             }
                         }
                     }

@@ -22,6 +22,9 @@ namespace MPos.ConnectionLayer
 		StreamServer bluetooth;
 
 		JalreraMessage messageToSend;
+		// Held while a message is built and sent from a thread other than the receive thread, and
+		// by the receive thread's acknowledges, so that two of them never share messageToSend.
+		object messageToSendLock = new object();
 		JalreraMessage receivedMessage;
 		
 		int messageCounter;
@@ -809,19 +812,22 @@ namespace MPos.ConnectionLayer
 			logger.debug("operationResponseMessage.getIntegerFieldValue(''track1Lenght'', 10)  -->  " + operationResponseMessage.getIntegerFieldValue("track1Lenght", 10).ToString());
 			result.SetTrack1Lenght(operationResponseMessage.getIntegerFieldValue("track1Lenght", 10));
 			
-			logger.debug("operationResponseMessage.getStringFieldValue(''track1Data'')  -->  " + operationResponseMessage.getStringFieldValue("track1Data"));
+			if(!noLogCardIntercation)
+				logger.debug("operationResponseMessage.getStringFieldValue(''track1Data'')  -->  " + operationResponseMessage.getStringFieldValue("track1Data"));
 			result.SetTrack1Data(operationResponseMessage.getStringFieldValue("track1Data"));
 			
 			logger.debug("operationResponseMessage.getIntegerFieldValue(''track2Data'', 10)  -->  " + operationResponseMessage.getIntegerFieldValue("track2Data", 10).ToString());
 			result.SetTrack2Lenght(operationResponseMessage.getIntegerFieldValue("track2Lenght", 10));
 			
-			logger.debug("operationResponseMessage.getStringFieldValue(''track2Data'')  -->  " + operationResponseMessage.getStringFieldValue("track2Data"));
+			if(!noLogCardIntercation)
+				logger.debug("operationResponseMessage.getStringFieldValue(''track2Data'')  -->  " + operationResponseMessage.getStringFieldValue("track2Data"));
 			result.SetTrack2Data(operationResponseMessage.getStringFieldValue("track2Data"));
 			
 			logger.debug("operationResponseMessage.getIntegerFieldValue(''track3Lenght'', 10)  -->  " + operationResponseMessage.getIntegerFieldValue("track3Lenght", 10).ToString());
 			result.SetTrack3Lenght(operationResponseMessage.getIntegerFieldValue("track3Lenght", 10));
 			
-			logger.debug("operationResponseMessage.getStringFieldValue(''track3Data'')  -->  " + operationResponseMessage.getStringFieldValue("track3Data"));
+			if(!noLogCardIntercation)
+				logger.debug("operationResponseMessage.getStringFieldValue(''track3Data'')  -->  " + operationResponseMessage.getStringFieldValue("track3Data"));
 			result.SetTrack3Data(operationResponseMessage.getStringFieldValue("track3Data"));
 			
 			if (operationResponseMessage.getStringFieldValue("iccCardType").Length > 0)
@@ -1244,15 +1250,18 @@ namespace MPos.ConnectionLayer
 				// A remote update names no local kit (the TMS request passes ""): its size is 0.
 				updateKitFileLength = File.Exists(updateKitFilename) ? new FileInfo(updateKitFilename).Length : 0;
 				
+				// endPosSoftwareUpdate sets timeoutswupdate to 0 before pulsing, which is the
+				// only way out of the loop below. Without that call the loop waits in 60 s slices
+				// indefinitely. It is set before the request, so an early answer is not lost.
+				Utility.timeoutswupdate = 60000;
+				
 				// CALL THE COMMAND TO ENABLE THE POS TO DOWNLOAD THE FILE
-				sendPrepareSoftwareUpdateRequestToPos(updateKitFileLength, msgToShow, updateOpt, tmsHost);
+				lock(messageToSendLock)
+				{
+					sendPrepareSoftwareUpdateRequestToPos(updateKitFileLength, msgToShow, updateOpt, tmsHost);
+				}
 				
 				try {
-					
-					// endPosSoftwareUpdate sets timeoutswupdate to 0 before pulsing, which is the
-					// only way out of this loop. Without that call the loop waits in 60 s slices
-					// indefinitely.
-					Utility.timeoutswupdate = 60000;
 					
 					do{
 						Monitor.Wait(posSoftwareUpdateLock, Utility.timeoutswupdate);
@@ -1265,6 +1274,8 @@ namespace MPos.ConnectionLayer
 					return buildPosSoftwareUpdateResult(PosSoftwareUpdateResultCode.POS_SOFTWARE_UPDATE_RESULT_FAILED);
 				} finally{
 					posSoftwareUpdateRunning = false;
+					// A failed update leaves the kit open; the next update opens it anew.
+					updateKitFileInputStream?.Dispose();
 				}
 			}
 			// Resets the offset so the next update starts sending from the beginning of the file.
@@ -1716,9 +1727,8 @@ namespace MPos.ConnectionLayer
 		}
 		
 		/// <summary>
-		/// Every outgoing message takes the next counter value, written in hex. The counter is not
-		/// thread-safe: sends from the receive thread (acknowledges, replies) and from operation
-		/// threads both increment it and share messageToSend.
+		/// Every outgoing message takes the next counter value, written in hex. The counter and
+		/// messageToSend are shared: see messageToSendLock.
 		/// </summary>
 		private void addHeaderDataToMessageToSend(int messageType)
 		{
@@ -1730,9 +1740,12 @@ namespace MPos.ConnectionLayer
 		
 		private void sendAckToPos()
 		{
-			messageToSend = new JalreraMessage();
-			addHeaderDataToMessageToSend(0x06);
-			sendMessageToPos();
+			lock(messageToSendLock)
+			{
+				messageToSend = new JalreraMessage();
+				addHeaderDataToMessageToSend(0x06);
+				sendMessageToPos();
+			}
 		}
 		
 		private void sendMessageToPos()
@@ -2007,7 +2020,10 @@ namespace MPos.ConnectionLayer
 			{
 				lock (requestAcknowledgedLock)
 				{
-					sendRequestBlock.run();
+					lock (messageToSendLock)
+					{
+						sendRequestBlock.run();
+					}
 					try
 					{
 						acknowledgeResult = Monitor.Wait(requestAcknowledgedLock, 3000);
@@ -2837,7 +2853,8 @@ namespace MPos.ConnectionLayer
 			int numFields = receivedMessage.numberOfFields();
 			for(int i = 0; i < numFields; i++) {
 				String fieldName = receivedMessage.fieldNameByIndex(i);
-				structuredFieldString += fieldName + "=" + receivedMessage.getStringFieldValue(fieldName) + "\n";
+				// Card data (PAN, tracks) stays out of the log while card logging is suppressed.
+				structuredFieldString += fieldName + (noLogCardIntercation ? "" : "=" + receivedMessage.getStringFieldValue(fieldName)) + "\n";
 			}
 			logger.debug("received message fields:\n" + structuredFieldString);
 		}
@@ -3009,10 +3026,7 @@ namespace MPos.ConnectionLayer
 						{
 							TidInfo tidInfo = new TidInfo();
 							tidInfo.setTid(bufferedTerminalIds[i]);
-							// This stores the POS-level status gathered so far, not the status of
-							// this terminal slot, so an earlier operative slot makes later slots
-							// report operative here.
-							tidInfo.setPosStatusCodeTid(posStatusCode);
+							tidInfo.setPosStatusCodeTid(getBufferedGtStatusCode(i));
 							tidInfo.setOriginalIndex(i);
 							tidInfo.setTidAbilitations(bufferedTIDAbilitationCodes[i]);
 							string sCurrencyValue = receivedMessage.getStringFieldValue(curencyFieldName);
@@ -3258,7 +3272,10 @@ namespace MPos.ConnectionLayer
 				
 				if(bytesRead > 0) {
 					CLBuffer dataBlockBuffer = new CLBuffer(Utility.ArrayCopyOfRange(dataBlock, 0, bytesRead));
-					sendDownloadFileDataRequestToPos(dataBlockBuffer, lastUpdateKitFileDataBlock);
+					lock(messageToSendLock)
+					{
+						sendDownloadFileDataRequestToPos(dataBlockBuffer, lastUpdateKitFileDataBlock);
+					}
 					// storageOffset is the offset of the next block. It is sent in each 0x14
 					// message before being advanced, so the first block goes out with offset 0.
 					storageOffset += bytesRead;
@@ -3326,11 +3343,14 @@ namespace MPos.ConnectionLayer
 		// SB32531_SB31693
 		public void cancelTransaction()
 		{
-			messageToSend = new JalreraMessage();
-			addHeaderDataToMessageToSend(0x30);
+			lock(messageToSendLock)
+			{
+				messageToSend = new JalreraMessage();
+				addHeaderDataToMessageToSend(0x30);
 
-			this.messageToSend.addStringFieldValue("userId", userID);
-			sendMessageToPos(); 
+				this.messageToSend.addStringFieldValue("userId", userID);
+				sendMessageToPos(); 
+			}
 		}
 
 		public RefundResult refund(String terminalId, int amount, String idtrx)
@@ -3811,9 +3831,7 @@ namespace MPos.ConnectionLayer
         {
 			PosWifiOpReqResult posWifiOpReqResult = new PosWifiOpReqResult();
 
-			// The failure result is always RESULT_POS_ERROR; the transactionResultCode argument is
-			// ignored.
-			posWifiOpReqResult.setResult(TransactionResultCode.RESULT_POS_ERROR);
+			posWifiOpReqResult.setResult(transactionResultCode);
 			
 			if(opOptions == 1) {
 				posWifiOpReqResult.setPosWifiOpReqCode(PosWifiOpReqCode.POS_WIFI_SCAN_OP_REQ);

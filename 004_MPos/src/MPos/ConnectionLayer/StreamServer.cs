@@ -76,8 +76,7 @@ namespace MPos.ConnectionLayer
 			if (inputStreamReader != null) {
 				logger.info ("waitForInputStreamReaderTermination: start waiting for InputStreamReader termination...");
 				try {
-					// Waits on the task that started the loop; the loop itself is async void, so
-					// this can return before it truly finishes.
+					// The task ends when the loop itself ends.
 					inputStreamReader.Wait ();
 					logger.info ("waitForInputStreamReaderTermination: InputStreamReader terminated");
 				} catch (Exception e) {
@@ -273,7 +272,7 @@ namespace MPos.ConnectionLayer
 			}
 		}
 
-		private async void streamReaderLoop()
+		private async Task streamReaderLoop()
 		{
 			logger.info("start streamReaderLoop");
 			while (true) {
@@ -311,8 +310,8 @@ namespace MPos.ConnectionLayer
 		{
 			await Task.Factory.StartNew(() =>
 			{
-				streamReaderLoop();
-			});
+				return streamReaderLoop();
+			}).Unwrap();
 		}
 	}
 }

@@ -1,5 +1,6 @@
 using MPos.ConnectionLayer.Common;
 using System;
+using System.Collections;
 using System.Linq;
 using System.Text;
 
@@ -80,16 +81,15 @@ namespace MPos.ConnectionLayer.Ber
         }
 
         /// <summary>
-        /// Hashes by array reference while Equals compares contents. Two equal objects can
-        /// therefore get different hash codes, so do not use them as dictionary keys.
+        /// Hashes the array contents, as Equals compares them.
         /// </summary>
         public override int GetHashCode()
         {
             int prime = 31;
             int result = 1;
-            result = prime * result + (childrenTlvDataObject == null ? 0 : childrenTlvDataObject.GetHashCode());
-            result = prime * result + (tag == null ? 0 : tag.GetHashCode());
-            result = prime * result + (value == null ? 0 : value.GetHashCode());
+            result = prime * result + (childrenTlvDataObject == null ? 0 : StructuralComparisons.StructuralEqualityComparer.GetHashCode(childrenTlvDataObject));
+            result = prime * result + (tag == null ? 0 : StructuralComparisons.StructuralEqualityComparer.GetHashCode(tag));
+            result = prime * result + (value == null ? 0 : StructuralComparisons.StructuralEqualityComparer.GetHashCode(value));
             return result;
         }
 

@@ -110,10 +110,10 @@ namespace MPos.ConnectionLayer.Common
         {
             int newBufferSize = getSize() + dataBlockSize;
 
-            // The check uses the whole array length rather than dataBlockSize. On this path,
-            // existing bytes at the cursor are overwritten rather than shifted.
-            if (capacity() >= dataBlock.Length)
+            // Enough spare room: the bytes from the cursor on move right to make space.
+            if (capacity() >= dataBlockSize)
             {
+                Array.Copy(dataBuffer, dataBlockPointer, dataBuffer, dataBlockPointer + dataBlockSize, getSize() - dataBlockPointer);
                 Array.Copy(dataBlock, 0, dataBuffer, dataBlockPointer, dataBlockSize);
             }
             else

@@ -234,9 +234,9 @@ namespace MPos.ConnectionLayer.Plugin
 
 		public int getIntegerFieldValueFromArray(string index, string fieldName, int baseInt)
 		{
-			// The text found is parsed with no guard, so a missing or non-numeric value makes
-			// Convert throw.
-			return Convert.ToInt32(getNameFieldValueFromArray(index, fieldName), baseInt);
+			// A missing sub-field reads as 0, as a missing field does in getIntegerFieldValue.
+			string fieldStringValue = getNameFieldValueFromArray(index, fieldName);
+			return fieldStringValue.Length == 0 ? 0 : Convert.ToInt32(fieldStringValue, baseInt);
 		}
 
 		/**
