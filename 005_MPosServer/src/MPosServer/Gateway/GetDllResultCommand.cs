@@ -1,6 +1,7 @@
 using System;
 using MPos.ConnectionLayer;
 using System.Runtime.InteropServices;
+using System.Text.RegularExpressions;
 
 namespace MPosServer.Gateway
 {
@@ -58,10 +59,9 @@ namespace MPosServer.Gateway
 
             DllResult dllResult = (DllResult)transactionResult;
 
-            // The acquirer text is split on the hex text of separators; with
-            // StringSplitOptions.None empty pieces are kept, so field positions stay aligned.
-            String[] split =  { "3B","0A"};
-            String[] acquirerList = dllResult.getAcquirer() == null ? new String[0] : dllResult.getAcquirer().Split(split, StringSplitOptions.None);
+            // The acquirer text is split on the hex text of separators, only where a byte starts
+            // (an even offset); empty pieces are kept, so field positions stay aligned.
+            String[] acquirerList = dllResult.getAcquirer() == null ? new String[0] : Regex.Split(dllResult.getAcquirer(), "(?<=^(?:[0-9A-Fa-f]{2})*)(?:3B|0A)");
             dllResultStruct.acquirerList = "";
             for (int i = 0; i < acquirerList.Length; i++)
             {

@@ -58,7 +58,8 @@ namespace MPosServer.Gateway
             totalResultStruct.transactionResultBase = transactionResultStruct;
             TotalsResult result = (TotalsResult)transactionResult;
             totalResultStruct.GlobalTotal = result.getGlobalTotalAcquirers();
-            totalResultStruct.NumberOfAcquirer = result.AcquirerStructList.Count;
+            // The reply holds at most 20 acquirers.
+            totalResultStruct.NumberOfAcquirer = Math.Min(result.AcquirerStructList.Count, 20);
             totalResultStruct.TotalResultType = result.getOptype();
             totalResultStruct.Acquirer = new AcquirerStructLocal[20];
 
