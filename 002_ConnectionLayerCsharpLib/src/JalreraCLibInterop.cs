@@ -288,14 +288,10 @@ namespace Connection.Layer.Csharp.Lib
 
 	
 
-		/// <summary>
-		/// MobilePosAdapter_paymentWithFilter and MobilePosAdapter_billPayment also set no
-		/// CallingConvention, so they use the platform default rather than Cdecl.
-		/// </summary>
-		[DllImport("MobilePosAdapterCLib.dll")]
+		[DllImport("MobilePosAdapterCLib.dll", CallingConvention = CallingConvention.Cdecl)]
 		internal static extern void MobilePosAdapter_paymentWithFilter(string terminalId, int amount, string idtrx, string payTechFilter, string addDataField47, string addDataField48);
 
-		[DllImport("MobilePosAdapterCLib.dll")]
+		[DllImport("MobilePosAdapterCLib.dll", CallingConvention = CallingConvention.Cdecl)]
 		internal static extern void MobilePosAdapter_billPayment(string terminalId, int amount, string idtrx, string addDataField47, string addDataField48);
 
 		
