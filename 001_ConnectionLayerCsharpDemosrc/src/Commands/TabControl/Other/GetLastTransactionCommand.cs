@@ -29,9 +29,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Other
 
                 var receipt = new StringBuilder();
 
-                // Rows are assumed present; a null list throws here after the status already says
-                // completed.
-                foreach (var receiptLine in gtrx.receipt.rows!.Take(gtrx.receipt.numReceiptRows))
+                // No result, receipt or rows gives an empty receipt.
+                foreach (var receiptLine in gtrx?.receipt?.rows?.Take(gtrx.receipt.numReceiptRows) ?? Enumerable.Empty<Lib.src.Model.ReceiptRow>())
                 {
                     receipt.Append(receiptLine.text);
                     // Windows line ending, so two rows "A" and "B" become "A\r\nB\r\n".

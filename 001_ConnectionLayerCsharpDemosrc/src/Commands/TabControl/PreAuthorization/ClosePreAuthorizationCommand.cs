@@ -36,7 +36,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.PreAuthorization
 
                 Lib.src.Model.PreAuthorizationResult preAuthorizationResult = await JalreraLib.ClosePreAuthorization(amount, _preAuthorizationViewModel.PreAuthorizationCode, "", "");
 
-                // A null result leaves the header on "running" and does not change the view.
+                // A null result shows an error in the header and does not change the view.
                 if (preAuthorizationResult != null)
                 {
                     HeaderBar.PosStatus = PosStatusJava.POS_PAYMENT_COMPLETED.ToString();
@@ -63,6 +63,11 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.PreAuthorization
                     }
                     else
                         _preAuthorizationViewModel.Receipt = "";
+                }
+                else
+                {
+                    HeaderBar.PosStatus = "POS_PAYMENT_ERROR";
+                    HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
                 }
             } 
 

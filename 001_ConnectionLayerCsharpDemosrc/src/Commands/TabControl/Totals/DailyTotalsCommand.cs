@@ -31,9 +31,9 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
 
                 Lib.src.Model.TotalResult localTotalsResult = await JalreraLib.DailyTotals();
 
-                // A null result or no selected acquirer skips the whole update, so the header
-                // stays on "running" and the view keeps its previous values.
-                if (localTotalsResult != null && _dailyTotalsViewModel.AcquirerIndexSelected != null)
+                // A null result leaves the header on "running" and keeps the old values in the view;
+                // with no acquirer selected, only the acquirer fields keep theirs.
+                if (localTotalsResult != null)
                 {
                     HeaderBar.PosStatus = PosStatusJava.POS_DAILY_TOTALS_COMPLETED.ToString();
                     // Read only after the call completes, so it reflects the event the terminal
@@ -43,29 +43,32 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
                     _dailyTotalsViewModel.TotalResulType = localTotalsResult.TotalResulType;
                     _dailyTotalsViewModel.NumberOfAcquirer = localTotalsResult.NumberOfAcquirer;
                     _dailyTotalsViewModel.GlobalTotal = localTotalsResult.GlobalTotal;
-                    // The selected Index goes straight into the Acquirer array without a bound
-                    // check; an index past the acquirers actually returned throws here, after the
-                    // header already says completed.
-                    _dailyTotalsViewModel.AcquirerName = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].acquirerName;
-                    _dailyTotalsViewModel.DCCOperationType = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].DCCOperationType;
+                    if (_dailyTotalsViewModel.AcquirerIndexSelected != null)
+                    {
+                        // The selected Index goes straight into the Acquirer array without a bound
+                        // check; an index past the acquirers actually returned throws here, after the
+                        // header already says completed.
+                        _dailyTotalsViewModel.AcquirerName = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].acquirerName;
+                        _dailyTotalsViewModel.DCCOperationType = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].DCCOperationType;
 
-                    _dailyTotalsViewModel.PaymentTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].PaymentTotals;
-                    _dailyTotalsViewModel.PaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].PaymentNumber;
+                        _dailyTotalsViewModel.PaymentTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].PaymentTotals;
+                        _dailyTotalsViewModel.PaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].PaymentNumber;
 
-                    _dailyTotalsViewModel.ReversalNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ReversalNumber;
+                        _dailyTotalsViewModel.ReversalNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ReversalNumber;
 
-                    _dailyTotalsViewModel.CashBackCreditPaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CashBackCreditPaymentNumber;
+                        _dailyTotalsViewModel.CashBackCreditPaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CashBackCreditPaymentNumber;
 
-                    _dailyTotalsViewModel.TipCreditPaymentsTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentsTotals;
-                    _dailyTotalsViewModel.TipCreditPaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentNumber;
+                        _dailyTotalsViewModel.TipCreditPaymentsTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentsTotals;
+                        _dailyTotalsViewModel.TipCreditPaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentNumber;
 
-                    _dailyTotalsViewModel.CreditRefundsTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsTotals;
-                    _dailyTotalsViewModel.CreditRefundsNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsNumber;
+                        _dailyTotalsViewModel.CreditRefundsTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsTotals;
+                        _dailyTotalsViewModel.CreditRefundsNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsNumber;
 
-                    _dailyTotalsViewModel.ToNotifyPaymentsTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentsTotals;
-                    _dailyTotalsViewModel.ToNotifyPaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentNumber;
+                        _dailyTotalsViewModel.ToNotifyPaymentsTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentsTotals;
+                        _dailyTotalsViewModel.ToNotifyPaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentNumber;
 
-                    _dailyTotalsViewModel.AcquirerTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].AcquirerTotals;
+                        _dailyTotalsViewModel.AcquirerTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].AcquirerTotals;
+                    }
 
                     // Receipt and its rows are null-checked, but responseBase itself is not.
                     if (localTotalsResult.responseBase.receipt != null && localTotalsResult.responseBase.receipt.rows != null)

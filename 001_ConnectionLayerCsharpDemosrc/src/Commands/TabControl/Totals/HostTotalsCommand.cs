@@ -27,9 +27,9 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
                 HeaderBar.PosStatus = PosStatusJava.POS_HOST_TOTALS_RUNNING.ToString();
 
                 Lib.src.Model.TotalResult localTotalsResult = await JalreraLib.HostTotals();
-                // A null result or no selected acquirer leaves the header on "running" and keeps
-                // the old values in the view.
-                if (localTotalsResult != null && _hostTotalsViewModel.AcquirerIndexSelected != null)
+                // A null result leaves the header on "running" and keeps the old values in the view;
+                // with no acquirer selected, only the acquirer fields keep theirs.
+                if (localTotalsResult != null)
                 {
                     HeaderBar.PosStatus = PosStatusJava.POS_HOST_TOTALS_COMPLETED.ToString();
                     // Read after the await, so it shows the event from this host totals request.
@@ -38,28 +38,31 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
                     _hostTotalsViewModel.TotalResulType = localTotalsResult.TotalResulType;
                     _hostTotalsViewModel.NumberOfAcquirer = localTotalsResult.NumberOfAcquirer;
                     _hostTotalsViewModel.GlobalTotal = localTotalsResult.GlobalTotal;
-                    // Index is used on Acquirer without a range check; a selection beyond the
-                    // returned acquirers throws after the header is set to completed.
-                    _hostTotalsViewModel.AcquirerName = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].acquirerName;
-                    _hostTotalsViewModel.DCCOperationType = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].DCCOperationType;
+                    if (_hostTotalsViewModel.AcquirerIndexSelected != null)
+                    {
+                        // Index is used on Acquirer without a range check; a selection beyond the
+                        // returned acquirers throws after the header is set to completed.
+                        _hostTotalsViewModel.AcquirerName = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].acquirerName;
+                        _hostTotalsViewModel.DCCOperationType = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].DCCOperationType;
 
-                    _hostTotalsViewModel.PaymentTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].PaymentTotals;
-                    _hostTotalsViewModel.PaymentNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].PaymentNumber;
+                        _hostTotalsViewModel.PaymentTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].PaymentTotals;
+                        _hostTotalsViewModel.PaymentNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].PaymentNumber;
 
-                    _hostTotalsViewModel.ReversalNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].ReversalNumber;
+                        _hostTotalsViewModel.ReversalNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].ReversalNumber;
 
-                    _hostTotalsViewModel.CashBackCreditPaymentNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].CashBackCreditPaymentNumber;
+                        _hostTotalsViewModel.CashBackCreditPaymentNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].CashBackCreditPaymentNumber;
 
-                    _hostTotalsViewModel.TipCreditPaymentsTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentsTotals;
-                    _hostTotalsViewModel.TipCreditPaymentNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentNumber;
+                        _hostTotalsViewModel.TipCreditPaymentsTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentsTotals;
+                        _hostTotalsViewModel.TipCreditPaymentNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentNumber;
 
-                    _hostTotalsViewModel.CreditRefundsTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsTotals;
-                    _hostTotalsViewModel.CreditRefundsNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsNumber;
+                        _hostTotalsViewModel.CreditRefundsTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsTotals;
+                        _hostTotalsViewModel.CreditRefundsNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsNumber;
 
-                    _hostTotalsViewModel.ToNotifyPaymentsTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentsTotals;
-                    _hostTotalsViewModel.ToNotifyPaymentNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentNumber;
+                        _hostTotalsViewModel.ToNotifyPaymentsTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentsTotals;
+                        _hostTotalsViewModel.ToNotifyPaymentNumber = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentNumber;
 
-                    _hostTotalsViewModel.AcquirerTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].AcquirerTotals;
+                        _hostTotalsViewModel.AcquirerTotals = localTotalsResult.Acquirer[_hostTotalsViewModel.AcquirerIndexSelected.Index].AcquirerTotals;
+                    }
 
                     // responseBase is dereferenced unchecked; only receipt and rows are tested for
                     // null.

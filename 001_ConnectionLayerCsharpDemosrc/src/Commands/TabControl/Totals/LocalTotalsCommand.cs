@@ -26,9 +26,9 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
                 HeaderBar.PosStatus = PosStatusJava.POS_LOCAL_TOTALS_RUNNING.ToString();
 
                 Lib.src.Model.TotalResult localTotalsResult = await JalreraLib.LocalTotals();
-                // When the result is null or no acquirer is chosen, nothing further is written and
-                // the header keeps its "running" status.
-                if (localTotalsResult != null && _localTotalsViewModel.AcquirerIndexSelected != null)
+                // A null result leaves the header on "running" and keeps the old values in the view;
+                // with no acquirer selected, only the acquirer fields keep theirs.
+                if (localTotalsResult != null)
                 {
                     HeaderBar.PosStatus = PosStatusJava.POS_LOCAL_TOTALS_COMPLETED.ToString();
                     // Taken after the call returns, so it belongs to this local totals run.
@@ -37,28 +37,31 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
                     _localTotalsViewModel.TotalResulType = localTotalsResult.TotalResulType;
                     _localTotalsViewModel.NumberOfAcquirer = localTotalsResult.NumberOfAcquirer;
                     _localTotalsViewModel.GlobalTotal = localTotalsResult.GlobalTotal;
-                    // The selected Index must fall inside the returned Acquirer array; out of
-                    // range it throws, with the header already marked completed.
-                    _localTotalsViewModel.AcquirerName = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].acquirerName;
-                    _localTotalsViewModel.DCCOperationType = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].DCCOperationType;
+                    if (_localTotalsViewModel.AcquirerIndexSelected != null)
+                    {
+                        // The selected Index must fall inside the returned Acquirer array; out of
+                        // range it throws, with the header already marked completed.
+                        _localTotalsViewModel.AcquirerName = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].acquirerName;
+                        _localTotalsViewModel.DCCOperationType = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].DCCOperationType;
 
-                    _localTotalsViewModel.PaymentTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].PaymentTotals;
-                    _localTotalsViewModel.PaymentNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].PaymentNumber;
+                        _localTotalsViewModel.PaymentTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].PaymentTotals;
+                        _localTotalsViewModel.PaymentNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].PaymentNumber;
 
-                    _localTotalsViewModel.ReversalNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].ReversalNumber;
+                        _localTotalsViewModel.ReversalNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].ReversalNumber;
 
-                    _localTotalsViewModel.CashBackCreditPaymentNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].CashBackCreditPaymentNumber;
+                        _localTotalsViewModel.CashBackCreditPaymentNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].CashBackCreditPaymentNumber;
 
-                    _localTotalsViewModel.TipCreditPaymentsTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentsTotals;
-                    _localTotalsViewModel.TipCreditPaymentNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentNumber;
+                        _localTotalsViewModel.TipCreditPaymentsTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentsTotals;
+                        _localTotalsViewModel.TipCreditPaymentNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentNumber;
 
-                    _localTotalsViewModel.CreditRefundsTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsTotals;
-                    _localTotalsViewModel.CreditRefundsNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsNumber;
+                        _localTotalsViewModel.CreditRefundsTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsTotals;
+                        _localTotalsViewModel.CreditRefundsNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsNumber;
 
-                    _localTotalsViewModel.ToNotifyPaymentsTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentsTotals;
-                    _localTotalsViewModel.ToNotifyPaymentNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentNumber;
+                        _localTotalsViewModel.ToNotifyPaymentsTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentsTotals;
+                        _localTotalsViewModel.ToNotifyPaymentNumber = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentNumber;
 
-                    _localTotalsViewModel.AcquirerTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].AcquirerTotals;
+                        _localTotalsViewModel.AcquirerTotals = localTotalsResult.Acquirer[_localTotalsViewModel.AcquirerIndexSelected.Index].AcquirerTotals;
+                    }
 
                     // Only receipt and rows are checked; a null responseBase would throw.
                     if (localTotalsResult.responseBase.receipt != null && localTotalsResult.responseBase.receipt.rows != null)
