@@ -15,7 +15,6 @@ namespace MPos.ConnectionLayer
         /// </summary>
         private Queue<Runnable> runnableQueue = new Queue<Runnable>();
         private Object postLock = new Object();//lock access to enqueue when dequeue execution
-        private Object enqueueLock = new Object();
         private Logger logger = new Logger("ConnectionLayer:Handler");
         private bool handlerTaskStarted;
         private CancellationTokenSource cts = new CancellationTokenSource();
@@ -60,9 +59,6 @@ namespace MPos.ConnectionLayer
             {
                 logger.trace("enqueue runnable");
                 runnableQueue.Enqueue(runnable);
-            }
-            lock (postLock)
-            {
                 logger.trace("notify enqueue runnable");
                 Monitor.Pulse(postLock);
             }
