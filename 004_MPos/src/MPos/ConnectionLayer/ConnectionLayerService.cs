@@ -812,9 +812,9 @@ namespace MPos.ConnectionLayer
 
         public ConnectionError getConnectionError()
         {
-            ConnectionError connetionError = new ConnectionError();
-            connetionError.setConnectionErrorCode(posPlugin.getConnectionErrorCode());
-            return connetionError;
+            ConnectionError connectionError = new ConnectionError();
+            connectionError.setConnectionErrorCode(posPlugin.getConnectionErrorCode());
+            return connectionError;
         }
 
         /// <summary>
@@ -848,10 +848,10 @@ namespace MPos.ConnectionLayer
         /// Starting an operation before the previous one completes makes both post the newer
         /// action.
         /// </summary>
-        public void dll(string terminalId, BankHost bankHost, String idtrx, String sflagTid_9F8612, Runnable notifyDllCompletedToMainThread)
+        public void dll(string terminalId, BankHost bankHost, String idtrx, String tidFlags, Runnable notifyDllCompletedToMainThread)
         {
             notifyOperationCompletedToMainThread = notifyDllCompletedToMainThread;
-            backgroundExecution(doBackgroundDll(terminalId, bankHost, idtrx, sflagTid_9F8612));
+            backgroundExecution(doBackgroundDll(terminalId, bankHost, idtrx, tidFlags));
         }
 
 

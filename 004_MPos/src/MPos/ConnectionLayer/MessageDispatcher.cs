@@ -130,13 +130,10 @@ namespace MPos.ConnectionLayer
 			bufferedPosStatusCodeLock = new Object();
 			bufferedGtStatusCodeLock = new Object();
 			bufferedTIDAbilitationCodeLock = new Object();
-			bufferedGtStatusCodeLock = new Object();
-			bufferedTIDAbilitationCodeLock = new Object();
 			
 			openLock = new Object();
 			
 			operationCompletedLock = new Object();
-			requestAcknowledgedLock = new Object();
 			requestAcknowledgedLock = new Object();
 			bluetoothConnectionDroppedDuringOperation = false;
 
@@ -289,8 +286,7 @@ namespace MPos.ConnectionLayer
 	        	}
 	        }
 
-	        bool opened = getBufferedPosStatusCode() != PosStatusCode.POS_STATUS_DISCONNECTED;
-	        return opened;
+	        return getBufferedPosStatusCode() != PosStatusCode.POS_STATUS_DISCONNECTED;
 		}
 		
 		public void close()
@@ -401,9 +397,8 @@ namespace MPos.ConnectionLayer
 				int jalreraMposResult = operationResponseMessage.getIntegerFieldValue("result", 16);
 				TransactionResultCode resultCode = remapJalreraMposResult(jalreraMposResult);
 				string messageType = operationResponseMessage.getStringFieldValue("messageType");
-				String logstr = "last transaction message " + messageType + " with jalreraMposResult=" + jalreraMposResult +
-					" remapped into resultCode=" + resultCode;
-				logger.info(logstr);
+				logger.info("last transaction message " + messageType + " with jalreraMposResult=" + jalreraMposResult +
+					" remapped into resultCode=" + resultCode);
 				if(messageType.Equals("8005")) {
 					lastTransactionResult = buildPaymentResult(resultCode, new BufferedTransactionParameters());
 				} else if(messageType.Equals("8007")){
@@ -792,7 +787,6 @@ namespace MPos.ConnectionLayer
 
         void buildNullDataAcquisitionResult(DataAcquisitionResult result, DataAcquisitionResultCode dataAcquisitionResultCode)
         {
-           TransactionDate transactionDate = new TransactionDate();
            result.SetResult((int)dataAcquisitionResultCode);
         }
 
@@ -875,7 +869,6 @@ namespace MPos.ConnectionLayer
 		void buildNullCardInteractionResult(CardInteractionResultExt result, CardInteractionResultCode cardInteractionResultCode)
 		{
 			logger.info(">>>  buildNullCardInteractionResult(CardInteractionResult result, CardInteractionResultCode cardInteractionResultCode)");
-			TransactionDate transactionDate = new TransactionDate();
 			result.SetResultCode((int)cardInteractionResultCode);
 		}
 		
@@ -1266,7 +1259,7 @@ namespace MPos.ConnectionLayer
 					do{
 						Monitor.Wait(posSoftwareUpdateLock, Utility.timeoutswupdate);
 						logger.info("waiting for posSoftwareUpdateCondition exit");
-					}while( Utility.timeoutswupdate > (0));
+					}while( Utility.timeoutswupdate > 0);
 					
 
 				} catch (Exception e) {
@@ -1401,11 +1394,11 @@ namespace MPos.ConnectionLayer
         {
             this.messageToSend = new JalreraMessage();
             this.addHeaderDataToMessageToSend(0x1F);
-            CLBuffer dat = new CLBuffer();
-            dat.appendDataBlock(mask, 4);
+            CLBuffer maskBuffer = new CLBuffer();
+            maskBuffer.appendDataBlock(mask, 4);
 						
 			this.messageToSend.addStringFieldValue("userId", this.userID);
-			this.messageToSend.addBinaryFieldValue("mask", dat);
+			this.messageToSend.addBinaryFieldValue("mask", maskBuffer);
 			logByteArray(mask, "Reboot Mask");
 			this.sendMessageToPos();
         }
@@ -1662,16 +1655,16 @@ namespace MPos.ConnectionLayer
 
 			switch (jalreraMposResult)
 			{
-				case 0:
+				case JalreraMposResult.MPOS_OPERATION_SUCCESS:
 					resultCode = TransactionResultCode.RESULT_TRANSACTION_PERFORMED;
 					break;
 
-				case 2:
+				case JalreraMposResult.MPOS_ABORTED_BY_USER:
 					resultCode = TransactionResultCode.RESULT_ABORTED_BY_USER;
 					break;
 
-				case 12:
-				case 13:
+				case JalreraMposResult.MPOS_CONNECTION_ERROR:
+				case JalreraMposResult.MPOS_CONNECTION_LOST:
 					resultCode = TransactionResultCode.RESULT_BANK_HOST_COMMUNICATION_ERROR;
 					break;
 
@@ -2691,23 +2684,23 @@ namespace MPos.ConnectionLayer
 					byteArray = paddedArray;
 				}
 				if((byteArray[0] & 0x08) != 0) {
-					receiptRowAttributes |= 0x01;
+					receiptRowAttributes |= ReceiptRow.ROW_ATTRIBUTE_DOUBLE_HEIGHT;
 				}
 				if((byteArray[0] & 0x20) != 0) {
-					receiptRowAttributes |= 0x02;
+					receiptRowAttributes |= ReceiptRow.ROW_ATTRIBUTE_COMPRESSED;
 				}
 				if((byteArray[1] & 0x10) != 0) {
-					receiptRowAttributes |= 0x04;
+					receiptRowAttributes |= ReceiptRow.ROW_ATTRIBUTE_SIGNATURE;
 				}
 				if((byteArray[0] & 0xC0) == 0) {
 					//merchant/customer row
-					receiptRowAttributes |= (clientRowsPresent ? 0x08 : 0) | 0x10;
+					receiptRowAttributes |= (clientRowsPresent ? ReceiptRow.ROW_ATTRIBUTE_CLIENT : 0) | ReceiptRow.ROW_ATTRIBUTE_MERCHANT;
 				}
 				if((byteArray[0] & 0x40) != 0 && clientRowsPresent) {
-					receiptRowAttributes |= 0x08;
+					receiptRowAttributes |= ReceiptRow.ROW_ATTRIBUTE_CLIENT;
 				}
 				if((byteArray[0] & 0x80) != 0) {
-					receiptRowAttributes |= 0x10;
+					receiptRowAttributes |= ReceiptRow.ROW_ATTRIBUTE_MERCHANT;
 				}
 				
 				ReceiptFormatter rf = new ReceiptFormatter();
@@ -2824,13 +2817,13 @@ namespace MPos.ConnectionLayer
 			
 				ReceiptRow receiptRow = receipt.getReceiptRowByRowNumber(i);
 				receiptString += '[';
-				if((receiptRow.getAttribute() & 0x01) != 0) {
+				if((receiptRow.getAttribute() & ReceiptRow.ROW_ATTRIBUTE_DOUBLE_HEIGHT) != 0) {
 					receiptString += 'D';
 				}
-				if((receiptRow.getAttribute() & 0x02) != 0) {
+				if((receiptRow.getAttribute() & ReceiptRow.ROW_ATTRIBUTE_COMPRESSED) != 0) {
 					receiptString += 'C';
 				}
-				if((receiptRow.getAttribute() & 0x04) != 0) {
+				if((receiptRow.getAttribute() & ReceiptRow.ROW_ATTRIBUTE_SIGNATURE) != 0) {
 					receiptString += 'S';
 				}
 				receiptString += ']';
@@ -2901,12 +2894,11 @@ namespace MPos.ConnectionLayer
 					result = true;
 				} else {
 					logger.error("manageConnectionRequest: error opening wlan communication");
-					// Result 12 tells the terminal that the host connection failed.
-					sendConnectionResultToPos(12);
+					sendConnectionResultToPos(JalreraMposResult.MPOS_CONNECTION_ERROR);
 				}
 			} else {
 				logger.error("manageConnectionRequest: wlan: unable to connect: streamServerStatus=" + wlan.getStreamServerStatus());
-				sendConnectionResultToPos(12);
+				sendConnectionResultToPos(JalreraMposResult.MPOS_CONNECTION_ERROR);
 			}
 
 			return result;
@@ -3064,8 +3056,7 @@ namespace MPos.ConnectionLayer
 			posInfo.setProductCode(receivedMessage.getStringFieldValue("productCode"));
 			posInfo.setProductRelease(receivedMessage.getStringFieldValue("productRelease"));
 			
-			string sHWProductNumber = receivedMessage.getStringFieldValue(EnumExtensions.getFieldName(TlvTags.matricolaTerminale));
-			posInfo.setMatricola(sHWProductNumber);
+			posInfo.setMatricola(receivedMessage.getStringFieldValue(EnumExtensions.getFieldName(TlvTags.matricolaTerminale)));
 
 			string sCapabilitiesBitmap = receivedMessage.getStringFieldValue("capabilitiesBitmap");
 
@@ -3535,7 +3526,7 @@ namespace MPos.ConnectionLayer
 		logger.info("CardInteraction Command = " + cardInteractionRequest.cardInteractionCommand);			// DEBUG
 		// ATZC is sent fire-and-forget, outside performOperation and without the status lock, and
 		// returns null. Its 8022 reply then reaches the receive handler with no operation waiting.
-		if(cardInteractionRequest.cardInteractionCommand == "ATZC")
+		if(cardInteractionRequest.cardInteractionCommand == CardInteractionCommand.CANCEL_COMMAND)
 		{
 			notElabResponseAPDU = true;
 
@@ -3880,13 +3871,13 @@ namespace MPos.ConnectionLayer
 
             // Uses getNextPacket after performDownloadOperation has called prepareNextPacket. With
             // no packet left, nothing is sent, and the acknowledge wait then fails.
-            FileSendRequestPacket root = fileSendRequest.getNextPacket();
-			if(root == null)
+            FileSendRequestPacket packet = fileSendRequest.getNextPacket();
+			if(packet == null)
 				return;
 			
-			messageToSend.addIntegerFieldValue("fileOffset", root.getOffset(), 10);
-			messageToSend.addBinaryFieldValue("fileData", new CLBuffer(root.getData()));
-			messageToSend.addIntegerFieldValue("lastPacket", (root.IsLast()?1:0), 10);
+			messageToSend.addIntegerFieldValue("fileOffset", packet.getOffset(), 10);
+			messageToSend.addBinaryFieldValue("fileData", new CLBuffer(packet.getData()));
+			messageToSend.addIntegerFieldValue("lastPacket", (packet.IsLast()?1:0), 10);
 			sendMessageToPos();
 		}
 

@@ -81,7 +81,7 @@ namespace MPos.ConnectionLayer
                     return eventQueue.Dequeue();
                 }
                 else
-                    return MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_NONE; ;
+                    return MobilePosAdapterEvent.MOBILE_POS_ADAPTER_EVENT_NONE;
             }
         }
 
@@ -126,9 +126,9 @@ namespace MPos.ConnectionLayer
         {
             return cardInteractionResult;
         }
-        private void setCardInteractionResult(CardInteractionResultExt dataAcquisitionResult)
+        private void setCardInteractionResult(CardInteractionResultExt cardInteractionResult)
         {
-            this.cardInteractionResult = dataAcquisitionResult;
+            this.cardInteractionResult = cardInteractionResult;
         }
 
         /// <summary>
@@ -315,9 +315,9 @@ namespace MPos.ConnectionLayer
             ConnectionLayer.getInstance().reversePayment(terminalId, paymentIdTrx, idtrx, field47, field48);
 
         }
-        public void dll(string terminalId, BankHost bankHost, string idtrx, string sflagsTid_9F8612)
+        public void dll(string terminalId, BankHost bankHost, string idtrx, string tidFlags)
         {
-            ConnectionLayer.getInstance().dll(terminalId, bankHost, idtrx, sflagsTid_9F8612);
+            ConnectionLayer.getInstance().dll(terminalId, bankHost, idtrx, tidFlags);
         }
 
         public void posWifiOpReq(int opOptions, PosWifiAPconn posWifiAPconn)
@@ -700,30 +700,30 @@ namespace MPos.ConnectionLayer
             this.statusMessageResult = statusMessageResult;
         }
 
-        private void showTotalsResult(TotalsResult totalsResultResult)
+        private void showTotalsResult(TotalsResult totalsResult)
         {
             // Optype 1 means local, 2 daily and 3 host totals. Any other value is logged as
             // unknown but still processed.
-            if(totalsResultResult.getOptype() == 1)
+            if(totalsResult.getOptype() == 1)
             {
-                logger.info("local totals  completed: result " + totalsResultResult.getTransactionResult());
+                logger.info("local totals  completed: result " + totalsResult.getTransactionResult());
             }
             else
-                if(totalsResultResult.getOptype() == 2)
+                if(totalsResult.getOptype() == 2)
             {
-                logger.info("daily totals  completed: result " + totalsResultResult.getTransactionResult());
+                logger.info("daily totals  completed: result " + totalsResult.getTransactionResult());
             }
             else
-                        if (totalsResultResult.getOptype() == 3)
+                        if (totalsResult.getOptype() == 3)
             {
-                logger.info("host totals  completed: result " + totalsResultResult.getTransactionResult());
+                logger.info("host totals  completed: result " + totalsResult.getTransactionResult());
             }
             else
                 logger.info("Unknow totals  completed: result ");
             
-            updateTransactionResult(totalsResultResult);
-            if (totalsResultResult.isReceiptPresent()) {
-                updateReceiptText ( totalsResultResult.getReceipt());
+            updateTransactionResult(totalsResult);
+            if (totalsResult.isReceiptPresent()) {
+                updateReceiptText ( totalsResult.getReceipt());
             }
 
         }
@@ -842,21 +842,21 @@ namespace MPos.ConnectionLayer
         private void updateReceiptText(Receipt receipt) {
             string outputString ="";
             outputString = outputString + "isSignatureRequired=" + receipt.isSignatureRequired()+ "\n";
-            for (int iii = 1; iii <= receipt.getNumReceiptRows(); iii++) {
-                ReceiptRow receiptRow = receipt.getReceiptRowByRowNumber(iii);
+            for (int rowNumber = 1; rowNumber <= receipt.getNumReceiptRows(); rowNumber++) {
+                ReceiptRow receiptRow = receipt.getReceiptRowByRowNumber(rowNumber);
                 
                 outputString +="[";
                 // Each attribute bit adds one letter to the tag. For example, attribute 5 (1|4)
                 // gives "[DS]" and attribute 0 gives "[]".
-                if (((receiptRow.getAttribute() & 1)) != 0)
+                if ((receiptRow.getAttribute() & ReceiptRow.ROW_ATTRIBUTE_DOUBLE_HEIGHT) != 0)
                     outputString += "D";
-                    if (((receiptRow.getAttribute() & 2)) != 0)
+                    if ((receiptRow.getAttribute() & ReceiptRow.ROW_ATTRIBUTE_COMPRESSED) != 0)
                         outputString += "C";
-                    if (((receiptRow.getAttribute() & 4)) != 0)
+                    if ((receiptRow.getAttribute() & ReceiptRow.ROW_ATTRIBUTE_SIGNATURE) != 0)
                     outputString += "S";
-                    if (((receiptRow.getAttribute() & 8)) != 0)
+                    if ((receiptRow.getAttribute() & ReceiptRow.ROW_ATTRIBUTE_CLIENT) != 0)
                     outputString += "L";
-                    if (((receiptRow.getAttribute() & 16)) != 0)
+                    if ((receiptRow.getAttribute() & ReceiptRow.ROW_ATTRIBUTE_MERCHANT) != 0)
                     outputString += "M";
                 outputString +="]";
                 outputString += " <";

@@ -25,7 +25,7 @@ namespace MPos.ConnectionLayer
         void showPosMenu();
         TransactionResult getLastTransactionResult();
         PosWifiOpReqResult posWifiOpReq(int opOptions, PosWifiAPconn posWifiAPconn);
-        DllResult dll(string terminalId, BankHost bankHost, string idtrx, string sflagsTid_9F8612);
+        DllResult dll(string terminalId, BankHost bankHost, string idtrx, string tidFlags);
         /// <summary>
         /// amount and cashbackAmount are ints, so amounts are integer units.
         /// </summary>

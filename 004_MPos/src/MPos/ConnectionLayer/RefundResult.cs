@@ -147,12 +147,9 @@ namespace MPos.ConnectionLayer
 			return addData;
 		}
 
-		/// <summary>
-		/// The parameter name is used as it stands; the value is stored in addData.
-		/// </summary>
-		public void setAddData(string acquaddDatairerId)
+		public void setAddData(string addData)
 		{
-			this.addData = acquaddDatairerId;
+			this.addData = addData;
 		}
 
 		public string getExtendedTrxId()

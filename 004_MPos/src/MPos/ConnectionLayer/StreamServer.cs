@@ -290,7 +290,7 @@ namespace MPos.ConnectionLayer
 					}
 					byte[] byteArray = new byte[bytesRead];
 					Array.Copy(buffer, byteArray, bytesRead);
-					appendToInputBuffer(byteArray, Convert.ToInt32(bytesRead));
+					appendToInputBuffer(byteArray, bytesRead);
 					logger.info("streamReaderLoop: received " + bytesRead.ToString() + " bytes");
 					onDataReceived();
 				}

@@ -129,7 +129,7 @@ namespace MPos.ConnectionLayer.Ber
 
         private byte[] buildLongFormLength(TlvDataObject tlvDataObject)
         {
-            HexBuffer lengthBuffer = new HexBuffer((long)valueOf(tlvDataObject).Length);
+            HexBuffer lengthBuffer = new HexBuffer(valueOf(tlvDataObject).Length);
             int lengthBufferSize = lengthBuffer.getHexBuffer().Length;
             byte[] lengthData = new byte[1 + lengthBufferSize];
             lengthData[0] = (byte)(0x80 + lengthBufferSize);
@@ -228,7 +228,7 @@ namespace MPos.ConnectionLayer.Ber
             {
                 tagBuffer.appendDataBlock(dataBuffer.readDataBlock(1));
 
-                while ((tagBuffer.getDataBuffer()[(int)tagBuffer.getSize() - 1] & 128) != 0)
+                while ((tagBuffer.getDataBuffer()[tagBuffer.getSize() - 1] & 128) != 0)
                 {
                     tagBuffer.appendDataBlock(dataBuffer.readDataBlock(1));
                 }

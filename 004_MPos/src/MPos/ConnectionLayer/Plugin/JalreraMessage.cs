@@ -206,7 +206,7 @@ namespace MPos.ConnectionLayer.Plugin
 			// skipped, and a missing name gives an empty string.
 			while (enumerator.MoveNext())
 			{
-				Dictionary<string, string> subStructMap			= (Dictionary<string, string>) enumerator.Current; 
+				Dictionary<string, string> subStructMap			= enumerator.Current; 
 				try
 				{
 					returnValue									= subStructMap[fieldName];

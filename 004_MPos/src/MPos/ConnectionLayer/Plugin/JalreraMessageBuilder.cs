@@ -85,10 +85,10 @@ namespace MPos.ConnectionLayer.Plugin {
                     this.buildStartMenuRequestBody(jalreraMessage);
                     break;
                 case 0x0801: //ON_CUSTOMIZED_PAYMENT_STARTED
-                    this.buildOnCustumizedPaymentStartedRequestBody(jalreraMessage);
+                    this.buildOnCustomizedPaymentStartedRequestBody(jalreraMessage);
                     break;
                 case 0x0802: //ON_CUSTOMIZED_PAYMENT_STOPPED
-                    this.buildOnCustumizedPaymentStoppedRequestBody(jalreraMessage);
+                    this.buildOnCustomizedPaymentStoppedRequestBody(jalreraMessage);
                     break;
                 case 0x29: //REFUND
                     this.buildRefundRequestBody(jalreraMessage);
@@ -121,7 +121,7 @@ namespace MPos.ConnectionLayer.Plugin {
             return this.buffer.getDataBuffer();
         }
 
-        private void buildOnCustumizedPaymentStartedRequestBody(JalreraMessage jalreraMessage) {
+        private void buildOnCustomizedPaymentStartedRequestBody(JalreraMessage jalreraMessage) {
             this.addBerEncodedStringValue(new byte[] { 0x9F, 0x86, 0x10 }, jalreraMessage.getStringFieldValue("userId"));
             this.addBerEncodedAsciiHexValueWithFiller(new byte[] { 0x9F, 0x02 }, jalreraMessage.getStringFieldValue("amount"), 12);
             this.addBerEncodedAsciiHexValueWithFiller(new byte[] { 0x5F, 0x2A }, jalreraMessage.getStringFieldValue("currency"), 4);
@@ -222,7 +222,7 @@ namespace MPos.ConnectionLayer.Plugin {
             }
 		}
 
-        private void buildOnCustumizedPaymentStoppedRequestBody(JalreraMessage jalreraMessage) {
+        private void buildOnCustomizedPaymentStoppedRequestBody(JalreraMessage jalreraMessage) {
             this.addBerEncodedStringValue(new byte[] { 0x9F, 0x86, 0x10 }, jalreraMessage.getStringFieldValue("userId"));
             // The result is sent as a 4-byte integer parsed from decimal.
             this.addBerEncodedIntegerValue(new byte[] { 0xDF, 0x8E, 0x07 }, jalreraMessage.getIntegerFieldValue("result", 10), 4);
@@ -321,8 +321,8 @@ namespace MPos.ConnectionLayer.Plugin {
                 this.addBerEncodedAsciiHexValueWithFiller(new byte[] { 0x9F, 0x86, 0x64 }, "01000000", 4);
                 // The reactive fields are written into a separate buffer first, then wrapped whole
                 // as the value of the BF869002 tag in the body.
-                builReactiveParametersTag(reactiveParametersTagId, reactiveParametersBuffer, jalreraMessage);
-                this.berTlv.append(this.berBuffer, new TlvDataObject(new byte[] { 0xBF, 0x86, 0x90, 0x02 }, reactiveParametersBuffer.getDataBuffer()));
+                buildReactiveParametersTag(reactiveParametersTagId, reactiveParametersBuffer, jalreraMessage);
+                this.berTlv.append(this.berBuffer, new TlvDataObject(reactiveParametersTagId, reactiveParametersBuffer.getDataBuffer()));
             }
         }
 
@@ -373,19 +373,18 @@ namespace MPos.ConnectionLayer.Plugin {
             logger.info("GTINDEX TO POS: "+gtIndex);
             // The GT index tag is sent only for values 1 to 5; any other value leaves the tag out.
             if (gtIndex > 0 && gtIndex < 6) {
-            	gtIndex.ToString();
-            this.addBerEncodedIntegerValue(new byte[] { 0x9F, 0x81, 0x1F }, jalreraMessage.getIntegerFieldValue("gtIndex", 10), 1);
+            this.addBerEncodedIntegerValue(new byte[] { 0x9F, 0x81, 0x1F }, gtIndex, 1);
             }
             CLBuffer connectionParametersBuffer = new CLBuffer();
             byte[] connectionParametersTag1Id = { 0xFF, 0x05 };
             // Both connection-parameter tags are built from the same message fields, so FF05 and
             // FF06 carry identical content.
-            this.builConnectionParametersTag(connectionParametersTag1Id, connectionParametersBuffer, jalreraMessage); 
-            this.berTlv.append(this.berBuffer, new TlvDataObject(new byte[] { 0xFF, 0x05 }, connectionParametersBuffer.getDataBuffer()));
+            this.buildConnectionParametersTag(connectionParametersTag1Id, connectionParametersBuffer, jalreraMessage); 
+            this.berTlv.append(this.berBuffer, new TlvDataObject(connectionParametersTag1Id, connectionParametersBuffer.getDataBuffer()));
             CLBuffer connectionParametersBuffer2 = new CLBuffer();
             byte[] connectionParametersTag2Id = { 0xFF, 0x06 };
-            this.builConnectionParametersTag(connectionParametersTag2Id, connectionParametersBuffer2, jalreraMessage);
-            this.berTlv.append(this.berBuffer, new TlvDataObject(new byte[] { 0xFF, 0x06 }, connectionParametersBuffer2.getDataBuffer()));
+            this.buildConnectionParametersTag(connectionParametersTag2Id, connectionParametersBuffer2, jalreraMessage);
+            this.berTlv.append(this.berBuffer, new TlvDataObject(connectionParametersTag2Id, connectionParametersBuffer2.getDataBuffer()));
             this.addBerEncodedAsciiHexValue(new byte[] { 0x9F, 0x82, 0x05 }, jalreraMessage.getStringFieldValue("bitmapPersonalizzazione2"));
             this.addBerEncodedAsciiHexValue(new byte[] { 0x9F, 0x86, 0x12 }, jalreraMessage.getStringFieldValue("flagsTid"));
             string personalizationId = jalreraMessage.getStringFieldValue("personalizationId");
@@ -399,7 +398,7 @@ namespace MPos.ConnectionLayer.Plugin {
         /// Every tag here goes into tagBuffer, not the body, so the block can be nested under one
         /// outer tag.
         /// </summary>
-        private void builReactiveParametersTag(byte[] tagId, CLBuffer tagBuffer, JalreraMessage jalreraMessage) {
+        private void buildReactiveParametersTag(byte[] tagId, CLBuffer tagBuffer, JalreraMessage jalreraMessage) {
             
             this.addBerEncodedAsciiHexValue(new byte[] { 0x5A }, jalreraMessage.getStringFieldValue("cardPAN"), tagBuffer);
             
@@ -412,7 +411,7 @@ namespace MPos.ConnectionLayer.Plugin {
             this.addBerEncodedStringValue(new byte[] { 0xDF, 0x4F }, jalreraMessage.getStringFieldValue("preAuthCode"), tagBuffer);
         }
 
-        private void builConnectionParametersTag(byte[] tagId, CLBuffer tagBuffer, JalreraMessage jalreraMessage) {
+        private void buildConnectionParametersTag(byte[] tagId, CLBuffer tagBuffer, JalreraMessage jalreraMessage) {
 			
 			string ipAddress = jalreraMessage.getStringFieldValue("hostIpAddress");
 			ipAddress = this.fillStringWithBlanks(ipAddress, 15);
@@ -520,9 +519,9 @@ namespace MPos.ConnectionLayer.Plugin {
             // copied from index 1, leaving out the leading STX and the trailing ETX. For example,
             // a 30-byte frame checksums bytes 1 to 28. The checksum is then appended after ETX, so
             // it must be computed before anything else is added.
-            int fromJ = this.buffer.getDataBuffer().Length - 2;
-            byte[] crcBytesArray = new byte[fromJ];
-            Array.Copy(this.buffer.getDataBuffer(), 1, crcBytesArray, 0, fromJ);
+            int crcLength = this.buffer.getDataBuffer().Length - 2;
+            byte[] crcBytesArray = new byte[crcLength];
+            Array.Copy(this.buffer.getDataBuffer(), 1, crcBytesArray, 0, crcLength);
             this.buffer.appendDataBlock(Crc32.calculate(crcBytesArray));
         }
 
@@ -641,23 +640,23 @@ namespace MPos.ConnectionLayer.Plugin {
 		
 		private void buildSendFileRequestBody(JalreraMessage jalreraMessage) {
 			this.addBerEncodedStringValue(new byte[] {0x9F, 0x86, 0x10}, jalreraMessage.getStringFieldValue("userId"));
-			// From here the tag ids are given as numbers and converted by getArray. The bytes
+			// From here the tag ids are the MposTag values, converted by getArray. The bytes
 			// match what the literal byte arrays would give, so each tag keeps its full width.
-			this.addBerEncodedStringValue( getArray(0x9F868010), jalreraMessage.getStringFieldValue("fileName"));
-			this.addBerEncodedIntegerValue( getArray(0x9F868011), jalreraMessage.getIntegerFieldValue("fileType", 16), 1);
-			this.addBerEncodedIntegerValue( getArray(0x9F8632), jalreraMessage.getIntegerFieldValue("fileSize", 10), 4);
+			this.addBerEncodedStringValue( getArray((long)MposTag.FILE_NAME_TAG), jalreraMessage.getStringFieldValue("fileName"));
+			this.addBerEncodedIntegerValue( getArray((long)MposTag.FILE_TYPE_TAG), jalreraMessage.getIntegerFieldValue("fileType", 16), 1);
+			this.addBerEncodedIntegerValue( getArray((long)MposTag.FILE_SIZE_TAG), jalreraMessage.getIntegerFieldValue("fileSize", 10), 4);
 			string fileOwner = jalreraMessage.getStringFieldValue("fileOwner");
 			// The owner tag is written only when non-empty. All other file fields are always sent.
 			if (fileOwner != null && fileOwner.Length > 0) {
-				this.addBerEncodedStringValue( getArray(0x9F868012), fileOwner);
+				this.addBerEncodedStringValue( getArray((long)MposTag.FILE_OWNER_TAG), fileOwner);
 			}
-			this.addBerEncodedAsciiHexValue( getArray(0x9F8633), jalreraMessage.getStringFieldValue("fileData"));
-			this.addBerEncodedIntegerValue(getArray(0x9F8634), jalreraMessage.getIntegerFieldValue("lastPacket", 10), 1);
-			this.addBerEncodedIntegerValue(getArray(0x9F863F), jalreraMessage.getIntegerFieldValue("fileOffset", 10), 4);
+			this.addBerEncodedAsciiHexValue( getArray((long)MposTag.FILE_DATA_TAG), jalreraMessage.getStringFieldValue("fileData"));
+			this.addBerEncodedIntegerValue(getArray((long)MposTag.FILE_LAST_PACKET_TAG), jalreraMessage.getIntegerFieldValue("lastPacket", 10), 1);
+			this.addBerEncodedIntegerValue(getArray((long)MposTag.FILE_DATA_OFFSET), jalreraMessage.getIntegerFieldValue("fileOffset", 10), 4);
 			
 			// The fast-mode flag is written last, after offset, so it follows the data fields in
 			// the frame.
-			this.addBerEncodedIntegerValue( getArray(0x9F868014), jalreraMessage.getIntegerFieldValue("fastMode", 10), 1);
+			this.addBerEncodedIntegerValue( getArray((long)MposTag.FILE_FAST_MODE_TAG), jalreraMessage.getIntegerFieldValue("fastMode", 10), 1);
 		}
 		
 		private readonly Logger logger = new Logger("JalreraMessageBuilder");

@@ -91,7 +91,7 @@ namespace MPos.ConnectionLayer.Plugin
 
             logger.debug($"parseNumericFieldToIntegerValue(copyRawField(rawMessage, 1, 2))  -->  {messageType.ToString()}");
 
-            var actionCode = parseBerEncodedByteArrayValue(new byte[] { (byte)0x9f, (byte)0x86, (byte)0x69 });
+            var actionCode = parseBerEncodedByteArrayValue(new byte[] { 0x9f, 0x86, 0x69 });
             if (actionCode != null && actionCode.Length > 0)
             {
                 jalreraMessage.addStringFieldValue("actionCode", parseNumericFieldToStringValue(actionCode, 16));
@@ -163,23 +163,23 @@ namespace MPos.ConnectionLayer.Plugin
                     break;
 
                 case 0x0017:
-                    parseParseEndSessionBody(jalreraMessage);
+                    parseEndSessionBody(jalreraMessage);
                     break;
 
                 case 0x8012:
-                    parseParseLogUploadBody(jalreraMessage);
+                    parseLogUploadBody(jalreraMessage);
                     break;
                 
                 case 0x8018:
-                    parseParseNotifyErrorBody(jalreraMessage);
+                    parseNotifyErrorBody(jalreraMessage);
                     break;
                 
                 case 0x8019:
-                    parseParseOfflineOperationsBody(jalreraMessage);
+                    parseOfflineOperationsBody(jalreraMessage);
                     break;
                 
                 case 0x801A:                    
-                    parseParseChipDataBody(jalreraMessage);
+                    parseChipDataBody(jalreraMessage);
                     break;
                 
                 case 0x8028:
@@ -304,30 +304,30 @@ namespace MPos.ConnectionLayer.Plugin
             parseReceipt(jalreraMessage);
         }
 
-        private void parseParseChipDataBody(JalreraMessage jalreraMessage)
+        private void parseChipDataBody(JalreraMessage jalreraMessage)
         {
             parseReceipt(jalreraMessage);
         }
 
-        private void parseParseOfflineOperationsBody(JalreraMessage jalreraMessage)
+        private void parseOfflineOperationsBody(JalreraMessage jalreraMessage)
         {
             parseReceipt(jalreraMessage);
         }
 
-        private void parseParseNotifyErrorBody(JalreraMessage jalreraMessage)
+        private void parseNotifyErrorBody(JalreraMessage jalreraMessage)
         {
             parseReceipt(jalreraMessage);
         }
 
-        private void parseParseLogUploadBody(JalreraMessage jalreraMessage)
+        private void parseLogUploadBody(JalreraMessage jalreraMessage)
         {
             parseReceipt(jalreraMessage);
         }
 
-        private void parseParseEndSessionBody(JalreraMessage jalreraMessage)
+        private void parseEndSessionBody(JalreraMessage jalreraMessage)
         {
 
-            logger.debug($">>>  parseParseEndSessionBody(JalreraMessage jalreraMessage)");
+            logger.debug($">>>  parseEndSessionBody(JalreraMessage jalreraMessage)");
 
             TlvDataObject currentTag;
 
@@ -347,38 +347,38 @@ namespace MPos.ConnectionLayer.Plugin
 
             for (int y = 0; y < 5; y++)
             {
-                currentTag = findTag(berTlvDataObjects, new byte[] { (byte)0xBF, (byte)0x86, (byte)0x81, (byte)y });
+                currentTag = findTag(berTlvDataObjects, new byte[] { 0xBF, 0x86, 0x81, (byte)y });
            
                 if( currentTag != null)
                 {
                     TlvDataObject[] tlvDataObjects;
-                    String vEndSessionStr;
+                    String fieldName;
                 
                     tlvDataObjects = currentTag.getChildrenTlvDataObject();
-                    vEndSessionStr = "GT" + y.ToString() + "terminalID";
-                    jalreraMessage.addStringFieldValue(vEndSessionStr, parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] { 0x9f, 0x82, 0x01 }));
-                    vEndSessionStr = "GT" + y.ToString() + "status";
-                    jalreraMessage.addStringFieldValue(vEndSessionStr, parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] { 0x9f, 0x82, 0x02 }));
-                    vEndSessionStr = "GT" + y.ToString() + "TIDAbilitation";
-                    jalreraMessage.addStringFieldValue(vEndSessionStr, parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] { 0x9f, 0x86, 0x26 }));
-                    vEndSessionStr = "GT" + y.ToString() + "id";
-                    jalreraMessage.addIntegerFieldValue(vEndSessionStr, Utility.buildIntegerValueFromByteArray(findTagValue(tlvDataObjects, new byte[] { 0xDF, 0x11 })), 16);
+                    fieldName = "GT" + y.ToString() + "terminalID";
+                    jalreraMessage.addStringFieldValue(fieldName, parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] { 0x9f, 0x82, 0x01 }));
+                    fieldName = "GT" + y.ToString() + "status";
+                    jalreraMessage.addStringFieldValue(fieldName, parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] { 0x9f, 0x82, 0x02 }));
+                    fieldName = "GT" + y.ToString() + "TIDAbilitation";
+                    jalreraMessage.addStringFieldValue(fieldName, parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] { 0x9f, 0x86, 0x26 }));
+                    fieldName = "GT" + y.ToString() + "id";
+                    jalreraMessage.addIntegerFieldValue(fieldName, Utility.buildIntegerValueFromByteArray(findTagValue(tlvDataObjects, new byte[] { 0xDF, 0x11 })), 16);
 
                   
                     var strCurrency = parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] {0x5f, 0x2A });
                     logger.debug($"parseBerEncodedAsciiHexValue(new byte [] {{ (byte)0x5F, (byte)0x2A, }})  -->  {strCurrency}");
                     if ( strCurrency!= null && strCurrency.Length > 0)
                     {
-                        vEndSessionStr = "GT" + y.ToString() + "currency";
-                        jalreraMessage.addStringFieldValue(vEndSessionStr, strCurrency.Substring(1));
+                        fieldName = "GT" + y.ToString() + "currency";
+                        jalreraMessage.addStringFieldValue(fieldName, strCurrency.Substring(1));
                     }
 
                     var strCountryCode = parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] {0x9F, 0x1A });
                     logger.debug($"parseBerEncodedAsciiHexValue(new byte [] {{ (byte)0x9F, (byte)0x1A, }})  -->  {strCountryCode}");
                     if ( strCountryCode!= null && strCountryCode.Length > 0)
                     {
-                        vEndSessionStr = "GT" + y.ToString() + "countryCode";
-                        jalreraMessage.addStringFieldValue(vEndSessionStr, strCountryCode.Substring(1));
+                        fieldName = "GT" + y.ToString() + "countryCode";
+                        jalreraMessage.addStringFieldValue(fieldName, strCountryCode.Substring(1));
                     }
                 }
             }
@@ -529,7 +529,7 @@ namespace MPos.ConnectionLayer.Plugin
 
         private void parseGetStatusResultBody(JalreraMessage jalreraMessage)
         {
-            TlvDataObject[] tlvDataObjects = findTag(berTlvDataObjects, new byte[] { 0xBF, (byte)0x86, (byte)0x81, 0x00 }).getChildrenTlvDataObject();
+            TlvDataObject[] tlvDataObjects = findTag(berTlvDataObjects, new byte[] { 0xBF, 0x86, 0x81, 0x00 }).getChildrenTlvDataObject();
 
             jalreraMessage.addStringFieldValue("terminalId", parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] { 0x9f, 0x82, 0x01 }));
             jalreraMessage.addStringFieldValue("tidStatus", parseBerEncodedAsciiHexValue(tlvDataObjects, new byte[] { 0x9f, 0x82, 0x02 }));
@@ -598,7 +598,7 @@ namespace MPos.ConnectionLayer.Plugin
         {
             int receiptNumRows;
             receiptNumRows = 0;
-            byte[] receiptData = parseBerEncodedByteArrayValue(new byte[] { (byte)0x9f, (byte)0x86, 19 });
+            byte[] receiptData = parseBerEncodedByteArrayValue(new byte[] { 0x9f, 0x86, 0x13 });
 
             if (receiptData != null)
             {
@@ -609,7 +609,7 @@ namespace MPos.ConnectionLayer.Plugin
                 String strStart = "jalreraTicket";
 
                 if (strStart.Equals(parseStringFieldValue(copyRawField(receiptData, 0, strStart.Length))))
-                    startInd += 13;
+                    startInd += strStart.Length;
                 int substringLenght = 0;
 
 
@@ -621,8 +621,8 @@ namespace MPos.ConnectionLayer.Plugin
                         receiptNumRows++;
                         String text = parseStringFieldValue(Utility.ArrayCopyOfRange(receiptData, startInd, startInd + substringLenght));
                         jalreraMessage.addStringFieldValue(buildFieldName("receiptRow{0:d}Text", receiptNumRows), text);
-                        CLBuffer clCB = new CLBuffer(Utility.ArrayCopyOfRange(receiptData, startInd - 4, startInd));
-                        jalreraMessage.addBinaryFieldValue(buildFieldName("receiptRow{0:d}Attributes", receiptNumRows), clCB);
+                        CLBuffer rowAttributes = new CLBuffer(Utility.ArrayCopyOfRange(receiptData, startInd - 4, startInd));
+                        jalreraMessage.addBinaryFieldValue(buildFieldName("receiptRow{0:d}Attributes", receiptNumRows), rowAttributes);
 
                         startInd += substringLenght +1+4;
                         substringLenght=0;

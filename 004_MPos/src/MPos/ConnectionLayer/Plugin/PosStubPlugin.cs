@@ -115,7 +115,7 @@ namespace MPos.ConnectionLayer.Plugin
             return lastTransactionResult;
         }
 
-        public DllResult dll(String terminalId, BankHost bankHost, String idtrx, String sflagsTid_9F8612)
+        public DllResult dll(String terminalId, BankHost bankHost, String idtrx, String tidFlags)
         {
 
             // Sets the shared result code. Later calls such as totalsSession report the last value

@@ -1119,7 +1119,7 @@ namespace MPos.ConnectionLayer
         /// </summary>
         public long getTIDAbilitation(String termID)
         {
-            long aux = 0;
+            long tidAbilitations = 0;
 
             List<TidInfo> tidsInfo = getTIDsInfo();
 
@@ -1128,12 +1128,12 @@ namespace MPos.ConnectionLayer
 
                 if (tidsInfo[i].getTid().Equals(termID))
                 {
-                    aux = tidsInfo[i].getTidAbilitations();
+                    tidAbilitations = tidsInfo[i].getTidAbilitations();
                     break;
                 }
             }
 
-            return aux;
+            return tidAbilitations;
         }
 
         public List<TidInfo> getTIDsInfo()
