@@ -27,16 +27,16 @@ namespace MPosServer.Gateway
             // The array is pinned only while it is being copied, and freed right after so it does
             // not stay fixed in the heap.
             GCHandle gchCommand = GCHandle.Alloc(command, GCHandleType.Pinned);
-            DataAcquisitionCommandStruct paymentInputBuffer = (DataAcquisitionCommandStruct)Marshal.PtrToStructure(gchCommand.AddrOfPinnedObject(), typeof(DataAcquisitionCommandStruct));
+            DataAcquisitionCommandStruct dataAcquisitionInputBuffer = (DataAcquisitionCommandStruct)Marshal.PtrToStructure(gchCommand.AddrOfPinnedObject(), typeof(DataAcquisitionCommandStruct));
             gchCommand.Free();
 
             DataAcquisitionRequest dataAcquisitionRequest = new DataAcquisitionRequest();
 
-            dataAcquisitionRequest.actionValue = paymentInputBuffer.actionValue;
-            dataAcquisitionRequest.timeout = paymentInputBuffer.timeout;
+            dataAcquisitionRequest.actionValue = dataAcquisitionInputBuffer.actionValue;
+            dataAcquisitionRequest.timeout = dataAcquisitionInputBuffer.timeout;
             // Only exactly 1 means true; any other value, including 2, counts as false.
-            dataAcquisitionRequest.customerCancel = (paymentInputBuffer.customerCancel == 1);
-            dataAcquisitionRequest.showOnDisplay = (paymentInputBuffer.showOnDisplay == 1);
+            dataAcquisitionRequest.customerCancel = (dataAcquisitionInputBuffer.customerCancel == 1);
+            dataAcquisitionRequest.showOnDisplay = (dataAcquisitionInputBuffer.showOnDisplay == 1);
 
             MPos.ConnectionLayer.MobilePosAdapter.getInstance().dataAcquisition(dataAcquisitionRequest);
 

@@ -33,12 +33,12 @@ namespace MPosServer.Gateway
         /// </summary>
         public override byte[] getResponse()
         {
-            DiscconnectResponse posDiscconnectResponse = new DiscconnectResponse();
+            DiscconnectResponse posDisconnectResponse = new DiscconnectResponse();
 
-            posDiscconnectResponse.response.type = 0;
-            posDiscconnectResponse.result = 1;
+            posDisconnectResponse.response.type = 0;
+            posDisconnectResponse.result = 1;
 
-            return getBytes(posDiscconnectResponse);
+            return getBytes(posDisconnectResponse);
         }
     }
 }

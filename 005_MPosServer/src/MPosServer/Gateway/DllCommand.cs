@@ -106,12 +106,12 @@ namespace MPosServer.Gateway
         /// </summary>
         public override byte[] getResponse()
         {
-            DllCommandResponse cardInteractionResponse = new DllCommandResponse();
+            DllCommandResponse dllCommandResponse = new DllCommandResponse();
 
-            cardInteractionResponse.response.type = 0;
-            cardInteractionResponse.result = 1;
+            dllCommandResponse.response.type = 0;
+            dllCommandResponse.result = 1;
 
-            return getBytes(cardInteractionResponse);
+            return getBytes(dllCommandResponse);
         }
     }
 }

@@ -32,10 +32,6 @@ namespace MPosServer.Gateway
                 return false;
             }
 
-            GCHandle handle = GCHandle.Alloc(command, GCHandleType.Pinned);
-            CommandStruct requestCommand = (CommandStruct)Marshal.PtrToStructure(handle.AddrOfPinnedObject(), typeof(CommandStruct));
-            handle.Free();
-
             result = MPos.ConnectionLayer.MobilePosAdapter.getInstance().getConnectionError();
 
             return true;

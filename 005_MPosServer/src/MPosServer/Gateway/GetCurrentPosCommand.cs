@@ -25,15 +25,11 @@ namespace MPosServer.Gateway
                 return false;
             }
 
-            // Only a header length is required; the decoded header is not used further.
+            // Only a header length is required; nothing from the request is used.
             if (command == null || command.Length < Marshal.SizeOf(typeof(CommandStruct)))
             {
                 return false;
             }
-
-            GCHandle handle = GCHandle.Alloc(command, GCHandleType.Pinned);
-            CommandStruct requestCommand = (CommandStruct)Marshal.PtrToStructure(handle.AddrOfPinnedObject(), typeof(CommandStruct));
-            handle.Free();
 
             currentPos = MPos.ConnectionLayer.MobilePosAdapter.getInstance().getCurrentPos();
 

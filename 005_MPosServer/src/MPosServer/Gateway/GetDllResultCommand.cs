@@ -42,13 +42,13 @@ namespace MPosServer.Gateway
         /// </summary>
         public static string HexToString(string HexString)
         {
-            string resuilt = "";
+            string result = "";
             for (int i = 0; i < HexString.Length / 2; i++)
             {
                 int n = Convert.ToInt32(HexString.Substring(i * 2, 2), 16);
-                resuilt += Char.ConvertFromUtf32(n);
+                result += Char.ConvertFromUtf32(n);
             }
-            return resuilt;
+            return result;
         }
 
         public override byte[] getResponse()
@@ -73,8 +73,7 @@ namespace MPosServer.Gateway
                 }
                 else
                 {
-                    String x = HexToString(acquirerList[i]);
-                    dllResultStruct.acquirerList += x + ";";
+                    dllResultStruct.acquirerList += HexToString(acquirerList[i]) + ";";
                 }
             }
             return getBytes(dllResultStruct);

@@ -27,19 +27,19 @@ namespace MPosServer.Gateway
         private void logByteArrayInfo(byte[] byteArray, string name)
         {
             logger.info("4 >>>  logByteArray [" + MobilePosAdapter.StaticStatus.noLogCardIntercation + "] (byte[] byteArray, string name)");
-            StringBuilder sbPan = new StringBuilder();
-            sbPan.Append(name + ": byteArrayLength: " + byteArray.Length);
+            StringBuilder sb = new StringBuilder();
+            sb.Append(name + ": byteArrayLength: " + byteArray.Length);
 
             if (MobilePosAdapter.StaticStatus.noLogCardIntercation == false)
                 for (int i = 0; i < byteArray.Length; i++)
                 {
                     if ((i % 16) == 0)
-                        sbPan.Append('\n');
-                    sbPan.Append(Utility.byteToHighNibble(byteArray[i]));
-                    sbPan.Append(Utility.byteToLowNibble(byteArray[i]));
+                        sb.Append('\n');
+                    sb.Append(Utility.byteToHighNibble(byteArray[i]));
+                    sb.Append(Utility.byteToLowNibble(byteArray[i]));
                 }
 
-            logger.info(sbPan.ToString());
+            logger.info(sb.ToString());
         }
 
           private Logger logger = new Logger("MobilePosAdapter");

@@ -45,9 +45,7 @@ namespace MPosServer.Gateway
             SendFileRequestToPosStruct cs = (SendFileRequestToPosStruct)Marshal.PtrToStructure(
                                             handle.AddrOfPinnedObject(), typeof(SendFileRequestToPosStruct));
             handle.Free();
-            FileSendRequest fsr = new FileSendRequest(cs.fileName, cs.fileType, cs.fileOwner);
-
-            MPos.ConnectionLayer.MobilePosAdapter.getInstance().sendFileToTerminal(fsr);
+            MPos.ConnectionLayer.MobilePosAdapter.getInstance().sendFileToTerminal(new FileSendRequest(cs.fileName, cs.fileType, cs.fileOwner));
             return true;
         }
 
@@ -55,7 +53,7 @@ namespace MPosServer.Gateway
         {
             SendFileRequestToPosResponse response = new SendFileRequestToPosResponse();
             response.response.type = 0;
-            response.result = (Int32)1;
+            response.result = 1;
             return getBytes(response);
         }
     }
