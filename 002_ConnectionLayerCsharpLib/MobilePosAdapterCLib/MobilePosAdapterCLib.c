@@ -902,10 +902,10 @@ EXPORT void MobilePosAdapter_payment(const char *terminalId, int amount, const c
 }
 
 /* The gateway applies the cashback only with a 4-character pay technology filter. */
-EXPORT void MobilePosAdapter_cashback(const char *terminalId, int amount, int cahbackAmount, const char *idtrx,
+EXPORT void MobilePosAdapter_cashback(const char *terminalId, int amount, int cashbackAmount, const char *idtrx,
                                       const char *payTechFilter, const char *addDataField47, const char *addDataField48)
 {
-    payment(terminalId, amount, cahbackAmount, idtrx, 0, payTechFilter, addDataField47, addDataField48);
+    payment(terminalId, amount, cashbackAmount, idtrx, 0, payTechFilter, addDataField47, addDataField48);
 }
 
 EXPORT void *MobilePosAdapter_getPaymentResult(void)

@@ -166,10 +166,8 @@ namespace Connection.Layer.Csharp.Lib
 
             // PtrToStructure copies the adapter's result structure as it stands now, so it is read
             // only after the completion event has been seen.
-            var result = (DllResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (DllResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getDllResult(), typeof(DllResult));
-
-            return result;
         }
 
         public async Task<PaymentResult> Payment(int amount, int onlineFlag, string addDataField47, string addDataField48)
@@ -190,10 +188,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (PaymentResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (PaymentResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getPaymentResult(), typeof(PaymentResult));
-
-            return result;
         }
 
         public async Task<PaymentResult> PaymentCashback(int paymentAmount, int paymentCashbackAmount,
@@ -213,10 +209,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (PaymentResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (PaymentResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getPaymentResult(), typeof(PaymentResult));
-
-            return result;
         }
 
         public async Task<ReversalResult> ReversePayment()
@@ -249,10 +243,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (ReversalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (ReversalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getReversalResult(), typeof(ReversalResult));
-
-            return result;
         }
 
         public async Task<ReversalResult> ReversePaymentExt(string addDataField47, string addDataField48)
@@ -281,10 +273,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (ReversalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (ReversalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getReversalResult(), typeof(ReversalResult));
-
-            return result;
         }
 
         public async Task<ReversalResult> RetroactiveReversePayment(RetroactiveReversalData retroactiveReversalData,
@@ -314,10 +304,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (ReversalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (ReversalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getReversalResult(), typeof(ReversalResult));
-
-            return result;
         }
 
         public async Task<RefundResult> Refund(int amount)
@@ -336,10 +324,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (RefundResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (RefundResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getRefundResult(), typeof(RefundResult));
-
-            return result;
         }
 
         public async Task<PreAuthorizationResult> PreAuthorization(int preAuthorizationAmount, string addDataField47,
@@ -360,10 +346,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (PreAuthorizationResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (PreAuthorizationResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getPreAuthorizationResult(), typeof(PreAuthorizationResult));
-
-            return result;
         }
 
         public async Task<PreAuthorizationResult> ClosePreAuthorization(int preAuthorizationAmount,
@@ -382,10 +366,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (PreAuthorizationResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (PreAuthorizationResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getPreAuthorizationResult(), typeof(PreAuthorizationResult));
-
-            return result;
         }
 
         public async Task<PreAuthorizationResult> IntegrativeAuthorization(int preAuthorizationAmount,
@@ -404,10 +386,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (PreAuthorizationResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (PreAuthorizationResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getPreAuthorizationResult(), typeof(PreAuthorizationResult));
-
-            return result;
         }
 
         /// <summary>
@@ -426,10 +406,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (TotalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (TotalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getTotalResult(), typeof(TotalResult));
-
-            return result;
         }
 
         public async Task<TotalResult> DailyTotals()
@@ -445,10 +423,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (TotalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (TotalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getTotalResult(), typeof(TotalResult));
-
-            return result;
         }
 
         public async Task<TotalResult> HostTotals()
@@ -464,10 +440,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (TotalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (TotalResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getTotalResult(), typeof(TotalResult));
-
-            return result;
         }
 
         /// <summary>
@@ -483,10 +457,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (CardInteractionResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (CardInteractionResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getCardInteractionResult(), typeof(CardInteractionResult));
-
-            return result;
         }
 
         /// <summary>
@@ -517,10 +489,8 @@ namespace Connection.Layer.Csharp.Lib
                 return null;
             }
 
-            var result = (DataAcquisitionResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (DataAcquisitionResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getDataAcquisitionResult(), typeof(DataAcquisitionResult));
-
-            return result;
         }
 
         /// <summary>
@@ -528,10 +498,8 @@ namespace Connection.Layer.Csharp.Lib
         /// </summary>
         public TransactionResult GetLastTransaction()
         {
-            var transactionResult = (TransactionResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
+            return (TransactionResult)System.Runtime.InteropServices.Marshal.PtrToStructure(
                 JalreraCLibInterop.MobilePosAdapter_getLastTransactionResult(), typeof(TransactionResult));
-
-            return transactionResult;
         }
 
         public void CancelTransaction()
