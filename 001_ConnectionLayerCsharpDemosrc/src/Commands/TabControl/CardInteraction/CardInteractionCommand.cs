@@ -12,7 +12,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.CardInteraction
     {
         private readonly CardInteractionViewModel _cardInteractionViewModel;
 
-        public CardInteractionCommand(CardInteractionViewModel cardInteractionViewModel, ViewModel.HeaderBar.HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib) : base(hedaerBarViewModel, jalreraLib)
+        public CardInteractionCommand(CardInteractionViewModel cardInteractionViewModel, ViewModel.HeaderBar.HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib) : base(headerBarViewModel, jalreraLib)
         {
             _cardInteractionViewModel = cardInteractionViewModel;
         }

@@ -17,7 +17,7 @@ public class ConvertToAsciiCommand : TabControlCommonCommand
     /// after a new response arrives it can be out of step with the text actually shown.
     /// </summary>
     private bool isAsciiResultVisualized;
-    public ConvertToAsciiCommand(CardInteractionViewModel cardInteractionViewModel, HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib) : base(hedaerBarViewModel, jalreraLib)
+    public ConvertToAsciiCommand(CardInteractionViewModel cardInteractionViewModel, HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib) : base(headerBarViewModel, jalreraLib)
     {
         _cardInteractionViewModel = cardInteractionViewModel;
     }

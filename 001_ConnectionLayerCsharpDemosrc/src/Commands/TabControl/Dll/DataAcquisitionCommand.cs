@@ -11,7 +11,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Dll
     {
         private readonly DataAcquisitionViewModel _dataAcquisitionViewModel;
 
-        public DataAcquisitionCommand(DataAcquisitionViewModel dataAcquisitionViewModel, ViewModel.HeaderBar.HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib) : base(hedaerBarViewModel, jalreraLib)
+        public DataAcquisitionCommand(DataAcquisitionViewModel dataAcquisitionViewModel, ViewModel.HeaderBar.HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib) : base(headerBarViewModel, jalreraLib)
         {
             _dataAcquisitionViewModel = dataAcquisitionViewModel;
         }

@@ -14,7 +14,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Dll
 
         private readonly DllViewModel _dllViewModel;
 
-        public DllCommand(DllViewModel dllViewModel, ViewModel.HeaderBar.HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib) : base(hedaerBarViewModel, jalreraLib)
+        public DllCommand(DllViewModel dllViewModel, ViewModel.HeaderBar.HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib) : base(headerBarViewModel, jalreraLib)
         {
             _dllViewModel = dllViewModel;
         }

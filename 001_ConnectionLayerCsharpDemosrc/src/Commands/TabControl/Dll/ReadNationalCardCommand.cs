@@ -12,8 +12,8 @@ public class ReadNationalCardCommand : TabControlCommonAsyncCommand
 {
     private readonly ReadNationalCardViewModel _readNationalCardViewModel;
 
-    public ReadNationalCardCommand(ReadNationalCardViewModel readNationalCardViewModel, HeaderBarViewModel hedaerBarViewModel,
-        JalreraLibApi jalreraLib) : base(hedaerBarViewModel, jalreraLib)
+    public ReadNationalCardCommand(ReadNationalCardViewModel readNationalCardViewModel, HeaderBarViewModel headerBarViewModel,
+        JalreraLibApi jalreraLib) : base(headerBarViewModel, jalreraLib)
     {
         _readNationalCardViewModel = readNationalCardViewModel;
     }

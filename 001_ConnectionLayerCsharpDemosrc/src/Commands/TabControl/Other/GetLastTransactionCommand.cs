@@ -23,14 +23,14 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Other
             if (JalreraLib.IsStartedUp() == 1)
             {
                 HeaderBar.PosStatus = "POS_LAST_TRANSACTION_RUNNING";
-                var gtrx = JalreraLib.GetLastTransaction();
+                var lastTransaction = JalreraLib.GetLastTransaction();
                 HeaderBar.PosStatus = "POS_LAST_TRANSACTION_COMPLETED";
                 HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
 
                 var receipt = new StringBuilder();
 
                 // No result, receipt or rows gives an empty receipt.
-                foreach (var receiptLine in gtrx?.receipt?.rows?.Take(gtrx.receipt.numReceiptRows) ?? Enumerable.Empty<Lib.src.Model.ReceiptRow>())
+                foreach (var receiptLine in lastTransaction?.receipt?.rows?.Take(lastTransaction.receipt.numReceiptRows) ?? Enumerable.Empty<Lib.src.Model.ReceiptRow>())
                 {
                     receipt.Append(receiptLine.text);
                     // Windows line ending, so two rows "A" and "B" become "A\r\nB\r\n".

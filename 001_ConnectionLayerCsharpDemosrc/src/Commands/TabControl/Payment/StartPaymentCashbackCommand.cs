@@ -13,7 +13,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Payment
     {
         private readonly PaymentViewModel _paymentCashbackViewModel;
 
-        public StartPaymentCashbackCommand(PaymentViewModel paymentCashbackViewModel, ViewModel.HeaderBar.HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib) : base(hedaerBarViewModel, jalreraLib)
+        public StartPaymentCashbackCommand(PaymentViewModel paymentCashbackViewModel, ViewModel.HeaderBar.HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib) : base(headerBarViewModel, jalreraLib)
         {
             _paymentCashbackViewModel = paymentCashbackViewModel;
         }

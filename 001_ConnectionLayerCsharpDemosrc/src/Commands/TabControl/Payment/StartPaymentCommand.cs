@@ -13,7 +13,7 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Payment
     {
         private readonly PaymentViewModel _paymentViewModel;
 
-        public StartPaymentCommand(PaymentViewModel paymentViewModel, ViewModel.HeaderBar.HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib) : base(hedaerBarViewModel, jalreraLib)
+        public StartPaymentCommand(PaymentViewModel paymentViewModel, ViewModel.HeaderBar.HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib) : base(headerBarViewModel, jalreraLib)
         {
             _paymentViewModel = paymentViewModel;
         }

@@ -16,8 +16,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.PreAuthorization
     {
         private readonly PreAuthorizationViewModel _preAuthorizationViewModel;
 
-        public PreAuthorizationCommand(PreAuthorizationViewModel preAuthorizationViewModel, HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib)
-            : base(hedaerBarViewModel, jalreraLib)
+        public PreAuthorizationCommand(PreAuthorizationViewModel preAuthorizationViewModel, HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib)
+            : base(headerBarViewModel, jalreraLib)
         {
             _preAuthorizationViewModel = preAuthorizationViewModel;
         }

@@ -15,8 +15,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Refund
     {
         private readonly RefundViewModel _refundViewModel;
 
-        public RefundCommand(RefundViewModel refundViewModel, HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib)
-            : base(hedaerBarViewModel, jalreraLib)
+        public RefundCommand(RefundViewModel refundViewModel, HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib)
+            : base(headerBarViewModel, jalreraLib)
         {
             _refundViewModel = refundViewModel;
         }

@@ -15,10 +15,10 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.RetroactiveRevers
     {
         private readonly RetroactiveReversePaymentViewModel _retroactiveReversePaymentViewModel;
 
-        public RetroactiveReversePaymentCommand(RetroactiveReversePaymentViewModel reversePaymentViewModel, HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib)
-            : base(hedaerBarViewModel, jalreraLib)
+        public RetroactiveReversePaymentCommand(RetroactiveReversePaymentViewModel retroactiveReversePaymentViewModel, HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib)
+            : base(headerBarViewModel, jalreraLib)
         {
-            _retroactiveReversePaymentViewModel = reversePaymentViewModel;
+            _retroactiveReversePaymentViewModel = retroactiveReversePaymentViewModel;
         }
 
         public async override Task ExecuteAsync(object parameter)

@@ -15,8 +15,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.ReversePayment
     {
         private readonly ReversePaymentViewModel _reversePaymentViewModel;
 
-        public ReversePaymentExtCommand(ReversePaymentViewModel reversePaymentViewModel, HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib)
-            : base(hedaerBarViewModel, jalreraLib)
+        public ReversePaymentExtCommand(ReversePaymentViewModel reversePaymentViewModel, HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib)
+            : base(headerBarViewModel, jalreraLib)
         {
             _reversePaymentViewModel = reversePaymentViewModel;
         }

@@ -13,8 +13,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
     {
         private readonly TotalsViewModel _dailyTotalsViewModel;
 
-        public DailyTotalsCommand(TotalsViewModel totalsViewModel, HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib)
-            : base(hedaerBarViewModel, jalreraLib)
+        public DailyTotalsCommand(TotalsViewModel totalsViewModel, HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib)
+            : base(headerBarViewModel, jalreraLib)
         {
             _dailyTotalsViewModel = totalsViewModel;
         }
@@ -29,54 +29,54 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
                 // as the terminal is busy.
                 HeaderBar.PosStatus = PosStatusJava.POS_DAILY_TOTALS_RUNNING.ToString();
 
-                Lib.src.Model.TotalResult localTotalsResult = await JalreraLib.DailyTotals();
+                Lib.src.Model.TotalResult dailyTotalsResult = await JalreraLib.DailyTotals();
 
                 // A null result leaves the header on "running" and keeps the old values in the view;
                 // with no acquirer selected, only the acquirer fields keep theirs.
-                if (localTotalsResult != null)
+                if (dailyTotalsResult != null)
                 {
                     HeaderBar.PosStatus = PosStatusJava.POS_DAILY_TOTALS_COMPLETED.ToString();
                     // Read only after the call completes, so it reflects the event the terminal
                     // raised for this request.
                     HeaderBar.PosAdapterEvent = JalreraLib.GetPosEvent();
 
-                    _dailyTotalsViewModel.TotalResulType = localTotalsResult.TotalResulType;
-                    _dailyTotalsViewModel.NumberOfAcquirer = localTotalsResult.NumberOfAcquirer;
-                    _dailyTotalsViewModel.GlobalTotal = localTotalsResult.GlobalTotal;
+                    _dailyTotalsViewModel.TotalResulType = dailyTotalsResult.TotalResulType;
+                    _dailyTotalsViewModel.NumberOfAcquirer = dailyTotalsResult.NumberOfAcquirer;
+                    _dailyTotalsViewModel.GlobalTotal = dailyTotalsResult.GlobalTotal;
                     if (_dailyTotalsViewModel.AcquirerIndexSelected != null)
                     {
                         // The selected Index goes straight into the Acquirer array without a bound
                         // check; an index past the acquirers actually returned throws here, after the
                         // header already says completed.
-                        _dailyTotalsViewModel.AcquirerName = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].acquirerName;
-                        _dailyTotalsViewModel.DCCOperationType = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].DCCOperationType;
+                        _dailyTotalsViewModel.AcquirerName = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].acquirerName;
+                        _dailyTotalsViewModel.DCCOperationType = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].DCCOperationType;
 
-                        _dailyTotalsViewModel.PaymentTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].PaymentTotals;
-                        _dailyTotalsViewModel.PaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].PaymentNumber;
+                        _dailyTotalsViewModel.PaymentTotals = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].PaymentTotals;
+                        _dailyTotalsViewModel.PaymentNumber = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].PaymentNumber;
 
-                        _dailyTotalsViewModel.ReversalNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ReversalNumber;
+                        _dailyTotalsViewModel.ReversalNumber = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ReversalNumber;
 
-                        _dailyTotalsViewModel.CashBackCreditPaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CashBackCreditPaymentNumber;
+                        _dailyTotalsViewModel.CashBackCreditPaymentNumber = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CashBackCreditPaymentNumber;
 
-                        _dailyTotalsViewModel.TipCreditPaymentsTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentsTotals;
-                        _dailyTotalsViewModel.TipCreditPaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentNumber;
+                        _dailyTotalsViewModel.TipCreditPaymentsTotals = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentsTotals;
+                        _dailyTotalsViewModel.TipCreditPaymentNumber = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].TipCreditPaymentNumber;
 
-                        _dailyTotalsViewModel.CreditRefundsTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsTotals;
-                        _dailyTotalsViewModel.CreditRefundsNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsNumber;
+                        _dailyTotalsViewModel.CreditRefundsTotals = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsTotals;
+                        _dailyTotalsViewModel.CreditRefundsNumber = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].CreditRefundsNumber;
 
-                        _dailyTotalsViewModel.ToNotifyPaymentsTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentsTotals;
-                        _dailyTotalsViewModel.ToNotifyPaymentNumber = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentNumber;
+                        _dailyTotalsViewModel.ToNotifyPaymentsTotals = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentsTotals;
+                        _dailyTotalsViewModel.ToNotifyPaymentNumber = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].ToNotifyPaymentNumber;
 
-                        _dailyTotalsViewModel.AcquirerTotals = localTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].AcquirerTotals;
+                        _dailyTotalsViewModel.AcquirerTotals = dailyTotalsResult.Acquirer[_dailyTotalsViewModel.AcquirerIndexSelected.Index].AcquirerTotals;
                     }
 
                     // Receipt and its rows are null-checked, but responseBase itself is not.
-                    if (localTotalsResult.responseBase.receipt != null && localTotalsResult.responseBase.receipt.rows != null)
+                    if (dailyTotalsResult.responseBase.receipt != null && dailyTotalsResult.responseBase.receipt.rows != null)
                     {
                         var receipt = new System.Text.StringBuilder();
                         // Each row becomes one line ending in CRLF; for example, two rows "A" and
                         // "B" give "A\r\nB\r\n". An empty rows list gives an empty string.
-                        foreach (var receiptLine in localTotalsResult.responseBase.receipt.rows.Take(localTotalsResult.responseBase.receipt.numReceiptRows))
+                        foreach (var receiptLine in dailyTotalsResult.responseBase.receipt.rows.Take(dailyTotalsResult.responseBase.receipt.numReceiptRows))
                         {
                             receipt.Append(receiptLine.text);
                             receipt.Append("\r\n");

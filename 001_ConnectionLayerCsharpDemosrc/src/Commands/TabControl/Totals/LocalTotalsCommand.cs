@@ -12,8 +12,8 @@ namespace Connection.Layer.Csharp.Demo.src.Commands.TabControl.Totals
     {
         private readonly TotalsViewModel _localTotalsViewModel;
 
-        public LocalTotalsCommand(TotalsViewModel totalsViewModel, HeaderBarViewModel hedaerBarViewModel, JalreraLibApi jalreraLib)
-            : base(hedaerBarViewModel, jalreraLib)
+        public LocalTotalsCommand(TotalsViewModel totalsViewModel, HeaderBarViewModel headerBarViewModel, JalreraLibApi jalreraLib)
+            : base(headerBarViewModel, jalreraLib)
         {
             _localTotalsViewModel = totalsViewModel;
         }

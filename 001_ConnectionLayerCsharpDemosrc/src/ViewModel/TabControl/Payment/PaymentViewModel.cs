@@ -16,12 +16,12 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Payment
     public class PaymentViewModel : ViewModelBase
     {
         private PosPayment? _posPayment;
-        private ComboBoxItem? _itemSelcted;
+        private ComboBoxItem? _itemSelected;
 
-        public PaymentViewModel(JalreraLibApi jalreraLib, HeaderBarViewModel hedaerBarViewModel)
+        public PaymentViewModel(JalreraLibApi jalreraLib, HeaderBarViewModel headerBarViewModel)
         {
-            StartPayment = new StartPaymentCommand(this, hedaerBarViewModel,jalreraLib);
-            StartPaymentCashback = new StartPaymentCashbackCommand(this,hedaerBarViewModel,jalreraLib);
+            StartPayment = new StartPaymentCommand(this, headerBarViewModel,jalreraLib);
+            StartPaymentCashback = new StartPaymentCashbackCommand(this,headerBarViewModel,jalreraLib);
             
             // The combo box list is seeded with two fixed entries whose Index values match their
             // positions.
@@ -36,7 +36,7 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Payment
 
             // The first entry is preselected so that a command run before the user picks one sees
             // a non-null selection, as long as the list is not empty.
-            _itemSelcted = _posPayment.ComboBoxItems.FirstOrDefault();
+            _itemSelected = _posPayment.ComboBoxItems.FirstOrDefault();
         }
 
         /// <summary>
@@ -94,12 +94,12 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Payment
 
         public ComboBoxItem? PayTechFilterSelected
         {
-            get => _itemSelcted;
+            get => _itemSelected;
             set
             {
-                if (_itemSelcted != value)
+                if (_itemSelected != value)
                 {
-                    _itemSelcted = value;
+                    _itemSelected = value;
                     OnPropertyChanged(nameof(PayTechFilterSelected));
                 }
             }

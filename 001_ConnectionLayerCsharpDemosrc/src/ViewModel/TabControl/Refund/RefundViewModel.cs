@@ -14,9 +14,9 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.Refund
     {
         private PosPayment? _posPayment;
 
-        public RefundViewModel(JalreraLibApi jalreraLib, HeaderBarViewModel hedaerBarViewModel)
+        public RefundViewModel(JalreraLibApi jalreraLib, HeaderBarViewModel headerBarViewModel)
         {
-            Refund = new RefundCommand(this, hedaerBarViewModel, jalreraLib);
+            Refund = new RefundCommand(this, headerBarViewModel, jalreraLib);
             _posPayment = new PosPayment();
         }
 

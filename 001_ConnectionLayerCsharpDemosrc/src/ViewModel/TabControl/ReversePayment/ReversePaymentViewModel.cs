@@ -15,10 +15,10 @@ namespace Connection.Layer.Csharp.Demo.src.ViewModel.TabControl.ReversePayment
         private PosPayment? _posPayment;
         private string _addDataField47 = "";
         private string _addDataField48 = "";
-        public ReversePaymentViewModel(JalreraLibApi jalreraLib, HeaderBarViewModel hedaerBarViewModel)
+        public ReversePaymentViewModel(JalreraLibApi jalreraLib, HeaderBarViewModel headerBarViewModel)
         {
-            ReversePayment = new ReversePaymentCommand(this, hedaerBarViewModel, jalreraLib);
-            ReversePaymentExt = new ReversePaymentExtCommand(this, hedaerBarViewModel, jalreraLib);
+            ReversePayment = new ReversePaymentCommand(this, headerBarViewModel, jalreraLib);
+            ReversePaymentExt = new ReversePaymentExtCommand(this, headerBarViewModel, jalreraLib);
             // The commands are built before the backing model exists; they must not touch these
             // properties from their constructors, or the getters would dereference a null model.
             _posPayment = new PosPayment();
