@@ -1,6 +1,5 @@
 using System;
 using MPos.ConnectionLayer;
-using System.Runtime.InteropServices;
 
 namespace MPosServer.Gateway
 {
@@ -21,13 +20,6 @@ namespace MPosServer.Gateway
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
             if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETCONNECTIONERROR)
-            {
-                return false;
-            }
-
-            // The request is checked to be at least a header long, although nothing from it is
-            // used afterwards.
-            if (command == null || command.Length < Marshal.SizeOf(typeof(CommandStruct)))
             {
                 return false;
             }

@@ -1,6 +1,5 @@
 using System;
 using MPos.ConnectionLayer;
-using System.Runtime.InteropServices;
 
 namespace MPosServer.Gateway
 {
@@ -21,12 +20,6 @@ namespace MPosServer.Gateway
         public override bool run(ref Command.CommandStruct commandBase, byte[] command)
         {
             if (commandBase.type != CommandType.MOBILEPOSADAPERCOMMANDTYPE_GETCURRENTPOS)
-            {
-                return false;
-            }
-
-            // Only a header length is required; nothing from the request is used.
-            if (command == null || command.Length < Marshal.SizeOf(typeof(CommandStruct)))
             {
                 return false;
             }
